@@ -3585,25 +3585,25 @@ L10:
 
             Dim ZeroList As List(Of TORTERIOPointList) = New List(Of TORTERIOPointList)
 
-            If doRek Then tLines = SplitLine(SplitLine(0), tSplitLine)
+            If doRek Then tLines = SplitLine(SplitLine.Item(0), tSplitLine)
 
             If Not tLines Is Nothing AndAlso tLines.Count > 0 Then
                 For Each tLn In tLines
                     ZeroList.Add(tLn)
                 Next
             Else
-                ZeroList.Add(SplitLine(0))
+                ZeroList.Add(SplitLine.Item(0))
 
             End If
 
 
-            If doRek Then tLines = SplitLine(SplitLine(1), tSplitLine)
+            If doRek Then tLines = SplitLine(SplitLine.Item(1), tSplitLine)
             If Not tLines Is Nothing AndAlso tLines.Count > 0 Then
                 For Each tLn In tLines
                     ZeroList.Add(tLn)
                 Next
             Else
-                ZeroList.Add(SplitLine(1))
+                ZeroList.Add(SplitLine.Item(1))
 
             End If
             SplitLine = ZeroList
@@ -3693,7 +3693,7 @@ L10:
 
                 VertizesBetween.Add(Vertzizes(cnt2))
                 ' Only the forward walk records the index in tempdbl.
-                VertizesBetween(VertizesBetween.Count - 1).tempdbl = cnt2
+                VertizesBetween.Item(VertizesBetween.Count - 1).tempdbl = cnt2
                 If MarkEl = True Then Vertzizes(cnt2).tempstr = "X"
             Next
 
