@@ -170,11 +170,12 @@ Public Class EPCModel
                 If Not npoint_next Is Nothing Then
                     Dim epnt = GetPointByPosition(pnt, PotentialSegNodes)
                     Dim nextpnt = GetPointByPosition(npoint_next, PotentialSegNodes)
-                    ' Links a node to the next node on its path unless that next node already
-                    ' points back to this node. This avoids a two-node loop, which would make
+                    ' Links a node to the next node on its path unless both are one node (a
+                    ' repeated point) or that next node already points back to this node. This
+                    ' avoids a one- or two-node loop, which would make
                     ' InfosToNextPotpoints recurse without end. Otherwise a later path overwrites
                     ' the link left by an earlier one.
-                    If nextpnt.NextSegmenPointt Is Nothing OrElse TORTERIOMath.GetDist2d(nextpnt.NextSegmenPointt.Position, epnt.Position) >= tconfig.Tolerance Then
+                    If epnt IsNot nextpnt AndAlso (nextpnt.NextSegmenPointt Is Nothing OrElse TORTERIOMath.GetDist2d(nextpnt.NextSegmenPointt.Position, epnt.Position) >= tconfig.Tolerance) Then
                         epnt.NextSegmenPointt = nextpnt
                     End If
                 End If
@@ -483,11 +484,11 @@ Public Class EPCModel
         ' The second pass drops a corner when the straight line from the last kept point to the
         ' point after it crosses neither the room outline nor any Moebel border.
         For i = 1 To OptimizePath.Count - 2
-            If IsCuttingSomething(newpath(newpath.Count - 1), OptimizePath(i + 1), troom) Then
-                newpath.Add(OptimizePath(i))
+            If IsCuttingSomething(newpath(newpath.Count - 1), OptimizePath.Item(i + 1), troom) Then
+                newpath.Add(OptimizePath.Item(i))
             End If
         Next
-        newpath.Add(OptimizePath(OptimizePath.Count - 1))
+        newpath.Add(OptimizePath.Item(OptimizePath.Count - 1))
         Return newpath
     End Function
     Public Function OptimizePath(path As TORTERIOPointList) As TORTERIOPointList

@@ -156,6 +156,7 @@ Public Class cMain
             TrAct = Doc.Database.TransactionManager.StartTransaction
             Dim Ms As BlockTableRecord = TORTERIOAcTools.getModelSpace(TrAct, Doc.Database, OpenMode.ForWrite)
 
+            TORTERIOMath.Tolerance = tconfig.Tolerance
             Dim tsel As SelectionSet = TORTERIOAcTools.getSelectionSet(Doc.Editor, tconfig.RoomPolyLayer, True, False, "")
             If Not tsel Is Nothing Then
                 Dim POLYCol As DBObjectCollection = TORTERIOAcTools.SelectionSet_to_DBObjectCollection(tsel, TrAct, OpenMode.ForWrite)
@@ -781,7 +782,8 @@ Public Class cMain
             tmodel = ModelfromDoc(Doc, TrAct, tconfig)
             tmodel.FindSafeGate(tconfig)
             For Each gat In tmodel.Gates
-                If gat.isSafeGate Then
+                ' Virtual gates have no block to mark.
+                If gat.isSafeGate AndAlso Not gat.isVirtualGate Then
                     Dim tb = gat.getBlock(TrAct)
                     ' Only safe gates are marked. A gate marked "JA" in an earlier run keeps that
                     ' mark even if it is no longer safe.
@@ -998,7 +1000,7 @@ Public Class cMain
         If Not Walllayer Is Nothing AndAlso Walllayer.Count > 0 Then
             Dim Hatchlist As DBObjectCollection = TORTERIOAcTools.SelectionSet_to_DBObjectCollection(Walllayer, ta, OpenMode.ForWrite)
             For Each Hach As Hatch In Hatchlist
-                For Each Entity0 In TORTERIOAcHatch.getHatchOutlines(ta, Hach, tconfig.Tolerance)
+                For Each Entity0 In getHatchOutlines(ta, Hach)
                     Dim Entity As Object = Entity0
                     Dim RN As New TORTERIOPointList
                     Dim tTP As Point3dCollection = TORTERIOCurveSegmented.CurveToPoints_SegArcsOnly(Entity, tconfig.Tolerance, tconfig.Tolerance)
