@@ -12,7 +12,7 @@ Imports FenraRex
 ''' the drawing. Editor.GetEntity prompts are answered on standard input with an entity handle.
 ''' Usage: FenraRexHost.exe [--plan 1|2] [--drawing PATH] COMMAND...
 ''' </summary>
-Module Program
+Public Module Program
     Function Main(args As String()) As Integer
         Dim plan As Integer = 1
         Dim drawing As String = Nothing
@@ -60,7 +60,7 @@ Module Program
     ''' Prints every model-space entity: handle, type, layer, colour, then its position or
     ''' vertices, and for a block reference its name and attributes.
     ''' </summary>
-    Sub ListDrawing(doc As Document)
+    Public Sub ListDrawing(doc As Document)
         Console.WriteLine("Drawing " & doc.Name)
         Using tr As Transaction = doc.Database.TransactionManager.StartTransaction
             Dim bt As BlockTable = tr.GetObject(doc.Database.BlockTableId, OpenMode.ForRead)
