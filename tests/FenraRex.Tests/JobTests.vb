@@ -108,6 +108,7 @@ Public Class JobTests
     <Fact>
     Public Sub GenAlignmentPoints_AddsTouchingCornersToEdges()
         Open(1)
+        TORTERIOMath.Tolerance = 0 ' as at the start of an AutoCAD session
         Run("TORTERIO_CAEM_GenAlignmentPoints")
         Dim outlines = Entities(Of Polyline)(tconfig.RoomPolyLayer)
         Assert.Equal(5, outlines.Count)
