@@ -71,8 +71,12 @@ Public Class EPCGate
     ''' The start gates in this gate's room (FromRoomID).
     ''' </summary>
     Public Function GetStartGatesInroom(tmodel As EPCModel) As List(Of EPCStartgate)
-        If tmodel.Startgates Is Nothing Then Return Nothing
-        Return tmodel.Startgates.Where(Function(sg) sg.RoomID = FromRoomID).ToList
+        Return StartGatesIn(tmodel, FromRoomID)
+    End Function
+
+    Private Shared Function StartGatesIn(tmodel As EPCModel, tRoomID As String) As List(Of EPCStartgate)
+        If tmodel.Startgates Is Nothing Then Return New List(Of EPCStartgate)
+        Return tmodel.Startgates.Where(Function(sg) sg.RoomID = tRoomID).ToList
     End Function
 
     ''' <summary>
@@ -90,15 +94,13 @@ Public Class EPCGate
             trooms.Add(If(g.FromRoomID = trooms.Last, g.ToRoomID, g.FromRoomID))
         Next
         Dim troomid As String = trooms.Last
-        If tmodel.Startgates IsNot Nothing Then
-            For Each sg In tmodel.Startgates.Where(Function(s) s.RoomID = troomid)
-                Dim newpath As EPCPath = tpath.Clone
-                newpath.gates.Add(sg)
-                If sg.Paths Is Nothing Then sg.Paths = New List(Of EPCPath)
-                sg.Paths.Add(newpath)
-                getPath.Add(newpath)
-            Next
-        End If
+        For Each sg In StartGatesIn(tmodel, troomid)
+            Dim newpath As EPCPath = tpath.Clone
+            newpath.gates.Add(sg)
+            If sg.Paths Is Nothing Then sg.Paths = New List(Of EPCPath)
+            sg.Paths.Add(newpath)
+            getPath.Add(newpath)
+        Next
         For Each g In tmodel.Gates
             If g.ID <> ID AndAlso Not g.isSafeGate AndAlso g.JoinsRoom(troomid) Then
                 Dim nextroom As String = If(g.FromRoomID = troomid, g.ToRoomID, g.FromRoomID)
