@@ -284,7 +284,7 @@ Public Class EPCModel
                                             gate2.FromRoomID = n.ID
                                             gate2.Position = mpoint
                                             gate2.isVirtualGate = True
-                                            Gates.Add(gate1)
+                                            Gates.Add(gate2)
                                             Dim newdist As Double = TORTERIOMath.GetDist2d(pit, posit)
                                             If newdist > tconfig.MaxvirtDoordist Then
                                                 ' CInt rounds half to even. Example: a wall of 5
@@ -311,7 +311,7 @@ Public Class EPCModel
                                                     gate2.FromRoomID = n.ID
                                                     gate2.Position = rpoint
                                                     gate2.isVirtualGate = True
-                                                    Gates.Add(gate1)
+                                                    Gates.Add(gate2)
                                                 Next
                                             End If
                                         End If
@@ -330,8 +330,9 @@ Public Class EPCModel
         ' These are references to the same lists, not copies.
         CalcStartGates = Startgates
         CalcGates = Gates
-        ' Clears the flags first so that every search from a safe gate starts from scratch.
-        For Each ggate In Gates
+        ' Clears the flags of gates and start gates first so that every search from a safe gate
+        ' starts from scratch.
+        For Each ggate In Gates.Concat(If(Startgates, New List(Of EPCStartgate)))
             ggate.AllWaysFound = False
         Next
         While modelchanged

@@ -139,14 +139,39 @@ Public Class JobTests
             Assert.True(CInt(Att(Room(id), "FW_ANZAHL")) > 0)
             Assert.InRange(CDbl(Att(Room(id), "FW_LAENGE_1")), 5.5, 7)
         Next
-        ' Persons: b1 4 on its block and 2 on a person block, b2 3, b3 2, the corridor 1.
+        ' Persons: b1 4 on its block and 2 on a person block, b2 3, b3 2, the corridor 1. Buero 2
+        ' leaves through the open wall into Buero 3 and on into the staircase, so its door carries none.
         Dim doors = Blocks(tconfig.GateBlockName).Where(Function(b) b.Layer = tconfig.GateBlockLayer).ToDictionary(Function(b) Att(b, "ZU_RAUM_ID_INNEN") & ">" & Att(b, "ZU_RAUM_ID_AUSSEN"))
-        Assert.Equal({"6", "3", "2", "1", "0"}, {"b1>gang", "b2>gang", "b3>gang", "gang>st", "b1>b2"}.Select(Function(k) Att(doors(k), tconfig.GateBlockPersAttName)))
+        Assert.Equal({"6", "0", "2", "1", "0"}, {"b1>gang", "b2>gang", "b3>gang", "gang>st", "b1>b2"}.Select(Function(k) Att(doors(k), tconfig.GateBlockPersAttName)))
         Assert.Equal(7, doors("b1>b2").ColorIndex)
         Assert.Equal(3, doors("b1>gang").ColorIndex)
         Assert.Equal("12", Att(Room("st"), tconfig.StiegenhausPersAttName))
         Assert.NotEmpty(Entities(Of Polyline)(tconfig.PotBestPolyLayer))
         Assert.NotEmpty(Blocks("POTSegment"))
+    End Sub
+
+    <Fact>
+    Public Sub RouteFromSafePointAll_RoutesEveryRoomWithTheStaircaseDoorDrawnFirst()
+        Open(1)
+        ' Each door block takes the place and rooms of the one drawn before it, so the staircase
+        ' door, drawn last, comes first.
+        Dim doors = Blocks(tconfig.GateBlockName)
+        Dim was = doors.Select(Function(b) {b.Position, Att(b, "ZU_RAUM_ID_INNEN"), Att(b, "ZU_RAUM_ID_AUSSEN")}).ToList
+        Using tr As Transaction = doc.Database.TransactionManager.StartTransaction
+            For i = 0 To doors.Count - 1
+                Dim door As BlockReference = tr.GetObject(doors(i).ObjectId, OpenMode.ForWrite), prev = was((i + doors.Count - 1) Mod doors.Count)
+                door.Position = prev(0)
+                TORTERIOAcTools.BlockRefSetAttValue(tr, door.AttributeCollection, "ZU_RAUM_ID_INNEN", prev(1), False, False)
+                TORTERIOAcTools.BlockRefSetAttValue(tr, door.AttributeCollection, "ZU_RAUM_ID_AUSSEN", prev(2), False, False)
+            Next
+            tr.Commit()
+        End Using
+        Assert.Equal("st", Att(Blocks(tconfig.GateBlockName)(0), "ZU_RAUM_ID_AUSSEN"))
+        Run("TORTERIO_CAEM_GenAlignmentPoints", "TORTERIO_CAEM_RouteFromSafePointAll")
+        For Each id In {"gang", "b1", "b2", "b3"}
+            Assert.True(CInt(Att(Room(id), "FW_ANZAHL")) > 0)
+        Next
+        Assert.Equal("12", Att(Room("st"), tconfig.StiegenhausPersAttName))
     End Sub
 
     <Fact>
