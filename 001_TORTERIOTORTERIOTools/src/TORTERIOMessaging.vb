@@ -5,7 +5,6 @@ Public Module TORTERIOMessaging
 
     <Flags>
     Public Enum MsgTypes
-        None = 0
         Console = 1
         MsgBox = 2
         All = Console Or MsgBox
@@ -13,7 +12,7 @@ Public Module TORTERIOMessaging
 
     ''' <summary>
     ''' Writes message as a line to standard output and/or shows it in a message box, as msgType
-    ''' asks. MsgTypes.None reports nothing.
+    ''' asks.
     ''' </summary>
     Public Sub ReportMessage(message As String, msgType As MsgTypes)
         If (msgType And MsgTypes.Console) <> 0 Then System.Console.WriteLine(message)

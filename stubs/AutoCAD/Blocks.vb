@@ -44,12 +44,6 @@ Namespace DatabaseServices
     Public Class AttributeReference
         Inherits DBText
 
-        Friend Overrides ReadOnly Property DxfName As String
-            Get
-                Return "ATTRIB"
-            End Get
-        End Property
-
         Public Property Tag As String = ""
 
         ''' <summary>Takes tag, text and look from the definition, placed as the block transform places it.</summary>
@@ -133,12 +127,6 @@ Namespace DatabaseServices
             Me.owner = owner
         End Sub
 
-        Public ReadOnly Property Count As Integer
-            Get
-                Return owner.attributeIds.Where(Function(id) Not id.IsErased).Count()
-            End Get
-        End Property
-
         Public Function AppendAttribute(attributeReference As AttributeReference) As ObjectId
             If owner.Database Is Nothing Then Throw New InvalidOperationException("The block reference is not in a database.")
             Dim id = owner.Database.AddObject(attributeReference)
@@ -153,8 +141,6 @@ Namespace DatabaseServices
 
     <Flags>
     Public Enum HatchLoopTypes
-        [Default] = 0
-        External = 1
         Polyline = 2
     End Enum
 

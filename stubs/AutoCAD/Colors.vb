@@ -4,7 +4,6 @@ Namespace Colors
     Public Enum ColorMethod
         ByLayer = 192
         ByBlock = 193
-        ByColor = 194
         ByAci = 195
     End Enum
 

@@ -8,7 +8,6 @@ Namespace DatabaseServices
     Public Enum OpenMode
         ForRead = 0
         ForWrite = 1
-        ForNotify = 2
     End Enum
 
     ''' <summary>
@@ -158,18 +157,6 @@ Namespace DatabaseServices
         Public ReadOnly Property IsNull As Boolean
             Get
                 Return db Is Nothing
-            End Get
-        End Property
-
-        Public ReadOnly Property Database As Database
-            Get
-                Return db
-            End Get
-        End Property
-
-        Public ReadOnly Property Handle As Handle
-            Get
-                Return New Handle(handleValue)
             End Get
         End Property
 

@@ -8,7 +8,6 @@ Namespace EditorInput
     Public Enum PromptStatus
         [Error] = -5001
         Cancel = -5002
-        None = 5000
         OK = 5100
     End Enum
 
@@ -60,16 +59,7 @@ Namespace EditorInput
         End Function
     End Class
 
-    Public NotInheritable Class SelectedObject
-        Friend Sub New(id As ObjectId)
-            ObjectId = id
-        End Sub
-        Public ReadOnly Property ObjectId As ObjectId
-    End Class
-
-    ''' <summary>Enumerates SelectedObject.</summary>
     Public NotInheritable Class SelectionSet
-        Implements IEnumerable
         Private ReadOnly ids As ObjectId()
 
         Friend Sub New(ids As ObjectId())
@@ -84,10 +74,6 @@ Namespace EditorInput
 
         Public Function GetObjectIds() As ObjectId()
             Return ids.ToArray()
-        End Function
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return ids.Select(Function(id) New SelectedObject(id)).GetEnumerator()
         End Function
     End Class
 

@@ -26,10 +26,6 @@ Namespace Geometry
             Return (point - Me).Length
         End Function
 
-        Public Function TransformBy(leftSide As Matrix3d) As Point3d
-            Return leftSide.OfPoint(Me)
-        End Function
-
         Public Shared Operator +(point As Point3d, vector As Vector3d) As Point3d
             Return New Point3d(point.X + vector.X, point.Y + vector.Y, point.Z + vector.Z)
         End Operator

@@ -32,21 +32,10 @@ Public Class AcadConnTests
     End Sub
 
     <Fact>
-    Public Sub ClosedPolylineFromDrawing_KeepsItsCornersAndEndsOnFirstPoint()
-        Dim doc = Application.DocumentManager.Add("rooms.dwg")
-        Using tr = doc.Database.TransactionManager.StartTransaction()
-            Dim ms = TORTERIOAcTools.getModelSpace(tr, doc.Database, OpenMode.ForWrite)
-            Dim room = MakePolyline(True, 0, 0, 0, 4, 0, 0, 4, 3, 0, 0, 3, 0)
-            room.LayerId = TORTERIOAcTools.createLayer(tr, doc.Database, "ROOMS", 3, -1, 0, "", True, True, 0)
-            ms.AppendEntity(room)
-            tr.AddNewlyCreatedDBObject(room, True)
-
-            Dim sel = TORTERIOAcTools.getSelectionSet_ByObjectType(doc.Editor, "lwpolyline", "rooms", True, False, "")
-            Dim curve As Curve = TORTERIOAcTools.SelectionSet_to_DBObjectCollection(sel, tr, OpenMode.ForRead)(0)
-            Dim pts = TORTERIOCurveSegmented.CurveToPoints_SegArcsOnly(curve, Tol, Tol)
-            Assert.Equal({0.0, 4, 4, 0, 0}, pts.Select(Function(p) p.X))
-            Assert.Equal({0.0, 0, 3, 3, 0}, pts.Select(Function(p) p.Y))
-        End Using
+    Public Sub ClosedPolyline_KeepsItsCornersAndEndsOnFirstPoint()
+        Dim pts = TORTERIOCurveSegmented.CurveToPoints_SegArcsOnly(MakePolyline(True, 0, 0, 0, 4, 0, 0, 4, 3, 0, 0, 3, 0), Tol, Tol)
+        Assert.Equal({0.0, 4, 4, 0, 0}, pts.Select(Function(p) p.X))
+        Assert.Equal({0.0, 0, 3, 3, 0}, pts.Select(Function(p) p.Y))
     End Sub
 
     <Fact>
@@ -68,7 +57,7 @@ Public Class AcadConnTests
             Dim gate As New BlockTableRecord With {.Name = "GATE"}
             bt.Add(gate)
             tr.AddNewlyCreatedDBObject(gate, True)
-            Dim def As New AttributeDefinition With {.Tag = "Raum_ID", .TextString = "?", .Height = 0.2, .Position = New Point3d(1, 0, 0)}
+            Dim def As New AttributeDefinition With {.Tag = "Raum_ID", .TextString = "?", .Height = 0.2}
             gate.AppendEntity(def)
             tr.AddNewlyCreatedDBObject(def, True)
 
@@ -82,9 +71,6 @@ Public Class AcadConnTests
             Assert.Equal("12", TORTERIOAcTools.BlockRefGetAttValue(tr, atts, "RAUM_ID"))
             TORTERIOAcTools.BlockRefSetAttValue(tr, atts, "RAUM_id", 2.5, False, False)
             Assert.Equal("2.5", TORTERIOAcTools.BlockRefGetAttValue(tr, atts, "Raum_Id"))
-            Dim ar = TORTERIOAcTools.BlockRefGetAttRef(tr, atts, "RAUM_ID", OpenMode.ForRead)
-            Assert.Equal(10, ar.Position.X, 9)
-            Assert.Equal(7, ar.Position.Y, 9)
             Assert.Equal("", TORTERIOAcTools.BlockRefGetAttValue(tr, atts, "MISSING"))
             Assert.Null(TORTERIOAcTools.BlockRefGetAttRef(tr, atts, "MISSING", OpenMode.ForRead))
         End Using

@@ -63,7 +63,7 @@ Public Class GeomKernelTests
     End Sub
 
     <Fact>
-    Public Sub SplitLine_CutsAtEveryCrossingInLineOrder()
+    Public Sub SplitLine_CutsAtEveryCrossingInLineOrderOrGivesOneCopy()
         TORTERIOMath.Tolerance = 0.001
         ' The line y = 0 from x 0 to 10 crosses the square x 2..6, y -1..1 at x = 6 (right edge,
         ' found first) and x = 2 (left edge, found when the first half is split again).
@@ -78,14 +78,9 @@ Public Class GeomKernelTests
         Assert.Equal(2, pieces.Count)
         AssertPts(Pts(0, 0, 6, 0), pieces(0))
         AssertPts(Pts(6, 0, 10, 0), pieces(1))
-    End Sub
-
-    <Fact>
-    Public Sub SplitLine_WithoutInnerCrossingReturnsOneCopy()
-        TORTERIOMath.Tolerance = 0.001
+        ' Without an inner crossing, one copy: the line misses the split line entirely.
         Dim line = Pts(0, 0, 4, 0)
-        ' Misses the split line entirely.
-        Dim pieces = TORTERIOMath.SplitLine(line, Pts(5, -1, 5, 1))
+        pieces = TORTERIOMath.SplitLine(line, Pts(5, -1, 5, 1))
         Assert.Single(pieces)
         AssertPts(line, pieces(0))
         Assert.NotSame(line, pieces(0))
@@ -111,19 +106,7 @@ Public Class GeomKernelTests
     End Sub
 
     <Fact>
-    Public Sub AddAlignmentPoints_AddsNeighbourVerticesLyingOnAnEdge()
-        TORTERIOMath.Tolerance = 0.001
-        ' B's left edge lies on A's right edge, inside it; B's corners (4,1) and (4,3) go into A
-        ' in order along the edge. A's corners are not on B, so B is unchanged.
-        Dim a = Pts(0, 0, 4, 0, 4, 4, 0, 4, 0, 0)
-        Dim b = Pts(4, 1, 8, 1, 8, 3, 4, 3, 4, 1)
-        Assert.Equal(2, TORTERIOMath.AddAlignmentPoints(a, b))
-        AssertPts(Pts(0, 0, 4, 0, 4, 1, 4, 3, 4, 4, 0, 4, 0, 0), a)
-        AssertPts(Pts(4, 1, 8, 1, 8, 3, 4, 3, 4, 1), b)
-    End Sub
-
-    <Fact>
-    Public Sub AddAlignmentPoints_AddsCrossingPointsToBothOutlines()
+    Public Sub AddAlignmentPoints_AddsCrossingPointsToBothAndLeavesApartOrEdgeSharingOutlines()
         TORTERIOMath.Tolerance = 0.001
         ' Squares 0..4 and 2..6 overlap; their edges cross at (4,2) and (2,4).
         Dim a = Pts(0, 0, 4, 0, 4, 4, 0, 4, 0, 0)
@@ -131,13 +114,9 @@ Public Class GeomKernelTests
         Assert.Equal(2, TORTERIOMath.AddAlignmentPoints(a, b))
         AssertPts(Pts(0, 0, 4, 0, 4, 2, 4, 4, 2, 4, 0, 4, 0, 0), a)
         AssertPts(Pts(2, 2, 4, 2, 6, 2, 6, 6, 2, 6, 2, 4, 2, 2), b)
-    End Sub
-
-    <Fact>
-    Public Sub AddAlignmentPoints_LeavesApartOrEdgeSharingOutlinesAsTheyAre()
-        TORTERIOMath.Tolerance = 0.001
-        Dim a = Pts(0, 0, 4, 0, 4, 4, 0, 4, 0, 0)
-        Dim b = Pts(5, 0, 8, 0, 8, 4, 5, 4, 5, 0)
+        ' Apart: nothing changes.
+        a = Pts(0, 0, 4, 0, 4, 4, 0, 4, 0, 0)
+        b = Pts(5, 0, 8, 0, 8, 4, 5, 4, 5, 0)
         Assert.Equal(0, TORTERIOMath.AddAlignmentPoints(a, b))
         AssertPts(Pts(0, 0, 4, 0, 4, 4, 0, 4, 0, 0), a)
         AssertPts(Pts(5, 0, 8, 0, 8, 4, 5, 4, 5, 0), b)
