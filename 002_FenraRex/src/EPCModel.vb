@@ -280,8 +280,8 @@ Public Class EPCModel
                                             gate1.isVirtualGate = True
                                             Gates.Add(gate1)
                                             Dim gate2 As New EPCGate
-                                            gate2.ToRoomID = sroom.ID
-                                            gate2.FromRoomID = n.ID
+                                            gate2.ToRoomID = n.ID
+                                            gate2.FromRoomID = sroom.ID
                                             gate2.Position = mpoint
                                             gate2.isVirtualGate = True
                                             Gates.Add(gate2)
@@ -307,8 +307,8 @@ Public Class EPCModel
                                                     gate1.isVirtualGate = True
                                                     Gates.Add(gate1)
                                                     gate2 = New EPCGate
-                                                    gate2.ToRoomID = sroom.ID
-                                                    gate2.FromRoomID = n.ID
+                                                    gate2.ToRoomID = n.ID
+                                                    gate2.FromRoomID = sroom.ID
                                                     gate2.Position = rpoint
                                                     gate2.isVirtualGate = True
                                                     Gates.Add(gate2)
@@ -587,7 +587,7 @@ Public Class EPCModel
                 Dim mindist As Double = Double.MaxValue
                 Dim nextgate As EPCGate
                 For Each sgate In Gates
-                    Dim newdist As Double = TORTERIOMath.GetDist2d(New TORTERIOPoint(sgate.Position.x, sgate.Position.y), New TORTERIOPoint(newpath.gates(newpath.gates.Count - 1).Position.x, newpath.gates(newpath.gates.Count - 1).Position.y))
+                    Dim newdist As Double = TORTERIOMath.GetDist2d(New TORTERIOPoint(sgate.Position.x, sgate.Position.y), newplist(newplist.Count - 1))
                     If newdist < mindist Then
                         mindist = newdist
                         nextgate = sgate

@@ -303,9 +303,8 @@ Public Class EPCPotentialNode
     End Function
 
     Public Shared Function ClonePotentialmap(tPotMap(,) As EPCPotentialNode) As EPCPotentialNode(,)
-        ' VB array bounds are upper bounds, so the copy has one more row and column than the
-        ' source, and those cells stay Nothing.
-        Dim result(tPotMap.GetLength(0), tPotMap.GetLength(1)) As EPCPotentialNode
+        ' VB array bounds are upper bounds, so the copy takes the source's lengths less one.
+        Dim result(tPotMap.GetLength(0) - 1, tPotMap.GetLength(1) - 1) As EPCPotentialNode
         For i As Integer = 0 To tPotMap.GetLength(0) - 1
             For k As Integer = 0 To tPotMap.GetLength(1) - 1
                 Dim tNode = tPotMap(i, k)

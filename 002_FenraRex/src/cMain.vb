@@ -196,8 +196,9 @@ Public Class cMain
                     Dim lastd As TORTERIOPoint = Nothing
                     For i = 0 To plg.Points.Count - 1
                         If lastd Is Nothing OrElse TORTERIOMath.GetDist2d(lastd, plg.Points(i)) <> 0 Then
-                            Acp.AddVertexAt(i, New Point2d(plg.Points(i).x, plg.Points(i).y), 0, 0, 0)
+                            Acp.AddVertexAt(Acp.NumberOfVertices, New Point2d(plg.Points(i).x, plg.Points(i).y), 0, 0, 0)
                         End If
+                        lastd = plg.Points(i)
 
                     Next
                     Acp.Closed = True
@@ -342,14 +343,14 @@ Public Class cMain
 
                     Dim tblk As BlockReference = TrAct.GetObject(blkid, OpenMode.ForWrite)
                     TORTERIOAcTools.BlockRefSetAttValue(TrAct, tblk.AttributeCollection, "PERSONEN", tPersCnt, False, False)
-                    Dim ACatr As AttributeReference = TORTERIOAcTools.BlockRefGetAttRef(TrAct, tblk.AttributeCollection, "PERSONEN", OpenMode.ForRead)
+                    Dim ACatr As AttributeReference = TORTERIOAcTools.BlockRefGetAttRef(TrAct, tblk.AttributeCollection, "PERSONEN", OpenMode.ForWrite)
                     ' Attribute text would otherwise take on the non-uniform block scale and the
                     ' segment angle. Height and rotation are reset to absolute values so the text
                     ' stays 0.1 high and horizontal.
                     ACatr.Height = 0.1
                     ACatr.WidthFactor = 1
                     ACatr.Rotation = 0
-                    Dim ACatr2 As AttributeReference = TORTERIOAcTools.BlockRefGetAttRef(TrAct, tblk.AttributeCollection, "BREITE", OpenMode.ForRead)
+                    Dim ACatr2 As AttributeReference = TORTERIOAcTools.BlockRefGetAttRef(TrAct, tblk.AttributeCollection, "BREITE", OpenMode.ForWrite)
                     ACatr2.Height = 0.1
                     ACatr2.WidthFactor = 1
                     ACatr2.Rotation = 0
@@ -669,6 +670,7 @@ Public Class cMain
     <CommandMethod("TORTERIO_CAEM_auswertung", CommandFlags.Modal Or CommandFlags.NoPaperSpace)>
     Public Sub TORTERIO_CAEM_auswertung()
         Dim TrAct As Transaction = Nothing
+        Dim exFile As ExcelPackage = Nothing
         Dim IsLocked As Boolean
         Dim DocLock As DocumentLock = Nothing
         Dim tconfig As New cConfig
@@ -693,7 +695,6 @@ Public Class cMain
             ' For example, "plan.dwg" becomes "plan.xlsx". Raumvorlage.xlsx in the add-in's own
             ' folder serves as the template.
             Dim tfil As New FileInfo(nam.Replace(Path.GetExtension(nam), ".xlsx"))
-            Dim exFile As ExcelPackage = Nothing
 
             exFile = New ExcelPackage(tfil, New FileInfo(System.IO.Path.Combine(My.Application.Info.DirectoryPath, "Raumvorlage.xlsx")))
 
@@ -747,7 +748,6 @@ Public Class cMain
                 currgatevolindex += 1
             Next
             exFile.Save()
-            exFile.Dispose()
 
             TrAct.Commit()
 
@@ -755,6 +755,9 @@ Public Class cMain
         Catch ex As Exception
             MsgBox(ex.ToString)
         Finally
+            If Not exFile Is Nothing Then
+                exFile.Dispose()
+            End If
             If Not TrAct Is Nothing Then
                 TrAct.Dispose()
             End If
@@ -958,6 +961,7 @@ Public Class cMain
                                 ' degenerate.
                                 If newpl.area > tconfig.Tolerance Then hatchlist.Add(newpl)
                             End If
+                            blkent2.Dispose()
                         Next
 
                     End If
@@ -1026,7 +1030,7 @@ Public Class cMain
 
     ''' <summary>
     ''' Converts each hatch loop into curves that are not added to the database. Any exception
-    ''' returns Nothing instead of a partial collection.
+    ''' returns an empty collection instead of a partial one.
     ''' </summary>
     Function getHatchOutlines(ByRef TrAct As Transaction, ByRef Hatch As Hatch) As DBObjectCollection
 
@@ -1156,7 +1160,7 @@ Public Class cMain
             End If
             Return ObjCol
         Catch ex As Exception
-            Return Nothing
+            Return New DBObjectCollection
         End Try
 
     End Function

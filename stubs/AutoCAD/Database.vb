@@ -174,6 +174,7 @@ Namespace DatabaseServices
     End Structure
 
     Public MustInherit Class DBObject
+        Implements IDisposable
         Private db As Database
         Private handleValue As Long
         Private erased As Boolean
@@ -205,6 +206,10 @@ Namespace DatabaseServices
         Public Sub [Erase]()
             If db Is Nothing Then Throw New InvalidOperationException("The object is not in a database.")
             erased = True
+        End Sub
+
+        ''' <summary>The stand-in holds no unmanaged memory, so there is nothing to release.</summary>
+        Public Sub Dispose() Implements IDisposable.Dispose
         End Sub
 
         Friend Sub SetIdentity(database As Database, handle As Long)

@@ -212,6 +212,9 @@ Public Class JobTests
         ' Going up from b1's door at (2.5, 2) into b1, each straight grid step of 0.5 adds Pot_GerVal.
         Dim marks = Blocks(tconfig.Pot_Markblock).Where(Function(b) b.Position.X = 2.5 AndAlso b.Position.Y >= 2.5 AndAlso b.Position.Y <= 4)
         Assert.Equal({0.5, 1.0, 1.5, 2.0}, marks.OrderBy(Function(b) b.Position.Y).Select(Function(b) CDbl(Att(b, "POTVAL"))))
+        ' The open wall at x = 15 is a way out of both Buero 3 and the staircase.
+        Dim nextToWall = Blocks(tconfig.Pot_Markblock).Where(Function(b) b.Position.Y = 4.5 AndAlso (b.Position.X = 14.5 OrElse b.Position.X = 15.5))
+        Assert.Equal({0.5, 0.5}, nextToWall.Select(Function(b) CDbl(Att(b, "POTVAL"))))
     End Sub
 
     <Fact>

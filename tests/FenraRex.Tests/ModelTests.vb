@@ -60,6 +60,23 @@ Public Class ModelTests
     End Sub
 
     <Fact>
+    Public Sub GenPotentialForroom_LeadsEachPathInFromItsDoorToTheDoorOut()
+        Dim doc = Application.DocumentManager.Add("room.dwg")
+        Plans.DrawPlan(doc, 1)
+        Using tr As Transaction = doc.Database.TransactionManager.StartTransaction
+            Dim ms As BlockTableRecord = TORTERIOAcTools.getModelSpace(tr, doc.Database, OpenMode.ForRead)
+            Dim blk = ms.Cast(Of ObjectId).Select(Function(id) tr.GetObject(id, OpenMode.ForRead)).OfType(Of BlockReference).First(Function(b) b.Position.X = 7.5 AndAlso b.Name = Plans.RoomBlockName)
+            Dim outline As New TORTERIOPointList From {New TORTERIOPoint(5, 2), New TORTERIOPoint(10, 2), New TORTERIOPoint(10, 7), New TORTERIOPoint(5, 7), New TORTERIOPoint(5, 2)}
+            Dim b2 As New EPCRoom(blk, outline, tr, tconfig)
+            Dim doorIn = Gate("b1", "b2"), doorOut = Gate("b2", "gang")
+            doorIn.Position = New TORTERIOPoint(5, 4.5)
+            doorOut.Position = New TORTERIOPoint(7.5, 2)
+            b2.GenPotentialForroom(tconfig, New EPCModel With {.Rooms = New List(Of EPCRoom) From {b2}, .Gates = New List(Of EPCGate) From {doorIn, doorOut}})
+            Assert.Equal({doorIn, doorOut}, b2.PathsInroom.Single(Function(p) p.gates IsNot Nothing).gates)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub IsNodeInMoebel_TellsNodesInsideAnyBorder()
         Dim square As New TORTERIOPointList From {New TORTERIOPoint(0, 0), New TORTERIOPoint(2, 0), New TORTERIOPoint(2, 2), New TORTERIOPoint(0, 2), New TORTERIOPoint(0, 0)}
         Dim moebel As New EPCMoebel(square, "a")
