@@ -47,7 +47,7 @@ Public Module TORTERIOMath
 
 
     ''' <summary>
-    ''' Crossing of the lines through v1-v2 and w1-w2, from slope-intercept form. Equal slopes
+    ''' Crossing of the lines through v1-v2 and w1-w2, from slope-intercept form. Parallel lines
     ''' return Nothing whatever Virtual is. With Virtual, the point is returned even when it lies
     ''' outside the segments.
     ''' </summary>
@@ -63,7 +63,7 @@ Public Module TORTERIOMath
         If C <> 0 Then b2 = (w2.y - w1.y) / C Else b2 = 0
 
 
-        If Not b1 = b2 Then
+        If Not b1 = b2 Or (v1.x = v2.x) <> (w1.x = w2.x) Then
 
             C = v1.y - (v1.x * b1)
             Dim S = w1.y - (w1.x * b2)
@@ -71,8 +71,8 @@ Public Module TORTERIOMath
             Intersection = New TORTERIOPoint(0, 0, 0)
 
 
-            If b1 = 0 Or b2 = 0 Then
-                If b1 = 0 Then
+            If v1.x = v2.x Or w1.x = w2.x Then
+                If v1.x = v2.x Then
                     Intersection.x = v1.x
                     Intersection.y = (b2 * Intersection.x) + S
                 Else
@@ -140,7 +140,7 @@ Public Module TORTERIOMath
 
         ' The sign of Dist sets i, the value each PointInArea result below is compared with to
         ' accept a corner.
-        If Dist < 0 Then i = 1
+        If Dist < 0 Then i = -1
 
         ' The predecessor of vertex 0 is Count - 2, because the last entry repeats vertex 0.
         Dim t2Point As TORTERIOPoint = AngleSymetrale(Vertizes(0), Vertizes(Vertizes.Count - 2), Vertizes(1), Dist, True)
@@ -944,7 +944,7 @@ L1:
                     Dim ft As Integer = -1
                     Dim dist As Double = Double.MaxValue
                     For ts As Integer = 0 To strArr.Length - 1
-                        Dim ax1 As Double = AngleFromXAxis(InPoint, tArea(cun(CInt(strArr(ts)), -1, 1, tArea.Count - 2)))
+                        Dim ax1 As Double = AngleFromXAxis(InPoint, tArea(cun(CInt(strArr(ts)), -1, 0, tArea.Count - 2)))
                         Dim ax2 As Double = AngleFromXAxis(InPoint, tArea(cun(CInt(strArr(ts)), 1, 0, tArea.Count - 2)))
 
                         Dim tCnt1 = test1 - 1
@@ -1746,8 +1746,8 @@ L1:             InAreaPnts += 1
             If OnlyLastTwo = True Then
                 If CmpPoint(vertizes(vertizes.Count - 2), vertizes(vertizes.Count - 1)) Then
                     vertizes.RemoveAt(vertizes.Count - 1)
-                    RestVert = vertizes
                 End If
+                RestVert = vertizes
             Else
                 Dim i As Integer = 0
                 For Each pvor In vertizes
@@ -3207,6 +3207,7 @@ L10:
 
         angdelta = GetDist2d(BoundingPoints(0), BoundingPoints(1))
         angdelta /= 100
+        Dist = GetDist2d(BoundingPoints(0), BoundingPoints(1))
 
         Dim LineList As New List(Of TORTERIOPointList)
         Dim tPoint1 As TORTERIOPoint
@@ -3224,7 +3225,6 @@ L10:
             LineList.Add(tPList)
         Next
 
-        Dist = GetDist2d(BoundingPoints(0), BoundingPoints(1))
         ' With Angle π/2 the start point walks up from the box's lower-left corner in steps of
         ' width / 100. tPoint2 takes Sin for x and Cos for y, so each line runs right across the
         ' box width.

@@ -187,10 +187,10 @@ Public Class TORTERIOPolygon
 
                 'die beiden Kandidaten auf ihre Gültigkeit überprüfen
                 Pnt3 = TORTERIOMath.GetMidPoint(pnt, AnnDir)
-                If Pnt3 IsNot Nothing AndAlso TORTERIOMath.PointInArea(Pnt3, Points) Then Pnt3 = Nothing
+                If Pnt3 IsNot Nothing AndAlso Not TORTERIOMath.PointInArea(Pnt3, Points) Then Pnt3 = Nothing
 
                 Pnt4 = TORTERIOMath.GetMidPoint(pnt, pnt2)
-                If Pnt4 IsNot Nothing AndAlso TORTERIOMath.PointInArea(Pnt4, Points) Then Pnt4 = Nothing
+                If Pnt4 IsNot Nothing AndAlso Not TORTERIOMath.PointInArea(Pnt4, Points) Then Pnt4 = Nothing
 
                 'Wenn beide Punkte verworfen wurden, gibt es keinen Kandidaten,
                 'ansonst wird der TORTERIOPoint als Kandidat aufgenommen, der näher am Linienmittelpunkt liegt

@@ -92,6 +92,19 @@ Public Class GeomKernelTests
     End Sub
 
     <Fact>
+    Public Sub KilldoublePoints_OnlyLastTwoLeavesListWhoseLastTwoDiffer()
+        TORTERIOMath.Tolerance = 0.001
+        Dim line = Pts(0, 0, 1, 0, 2, 0)
+        Dim result = TORTERIOMath.KilldoublePoints(line, True)
+        Assert.Same(line, result)
+        AssertPts(Pts(0, 0, 1, 0, 2, 0), result)
+        ' Equal last two: the last is removed from the given list itself.
+        line = Pts(0, 0, 1, 0, 1, 0)
+        Assert.Same(line, TORTERIOMath.KilldoublePoints(line, True))
+        AssertPts(Pts(0, 0, 1, 0), line)
+    End Sub
+
+    <Fact>
     Public Sub IntersectionWithArea_NearestCrossingAwayFromLineEnds()
         TORTERIOMath.Tolerance = 0.001
         Dim square = Pts(0, 0, 4, 0, 4, 4, 0, 4, 0, 0)
@@ -103,6 +116,18 @@ Public Class GeomKernelTests
         AssertPoint(4, 3, TORTERIOMath.IntersectionWithArea(Pts(0, 3, 10, 3), square))
         ' Running away from the square: no crossing.
         Assert.Null(TORTERIOMath.IntersectionWithArea(Pts(5, 5, 9, 9), square))
+    End Sub
+
+    <Fact>
+    Public Sub Intersection2_HorizontalWithSlantedLine()
+        TORTERIOMath.Tolerance = 0.001
+        ' y = 0 and y = x - 4 cross at (4,0), whichever line comes first. Slope 0 is not vertical.
+        Dim h1 As New TORTERIOPoint(0, 0), h2 As New TORTERIOPoint(10, 0)
+        Dim s1 As New TORTERIOPoint(2, -2), s2 As New TORTERIOPoint(6, 2)
+        AssertPoint(4, 0, TORTERIOMath.Intersection2(h1, h2, s1, s2, True))
+        AssertPoint(4, 0, TORTERIOMath.Intersection2(s1, s2, h1, h2, True))
+        ' Both slopes read 0 for a vertical and a horizontal line, yet they cross.
+        AssertPoint(3, 0, TORTERIOMath.Intersection2(New TORTERIOPoint(3, -5), New TORTERIOPoint(3, 5), h1, h2, True))
     End Sub
 
     <Fact>
@@ -130,6 +155,15 @@ Public Class GeomKernelTests
     End Sub
 
     <Fact>
+    Public Sub PolyOffset_NegativeDistanceOffsetsInwardWithInnerCorner()
+        TORTERIOMath.Tolerance = 0.001
+        AssertPts(Pts(0.5, 0.5, 3.5, 0.5, 3.5, 1.5, 1.5, 1.5, 1.5, 3.5, 0.5, 3.5, 0.5, 0.5),
+                  TORTERIOMath.PolyOffset(LShape(), -0.5))
+        AssertPts(Pts(-0.5, -0.5, 4.5, -0.5, 4.5, 2.5, 2.5, 2.5, 2.5, 4.5, -0.5, 4.5, -0.5, -0.5),
+                  TORTERIOMath.PolyOffset(LShape(), 0.5))
+    End Sub
+
+    <Fact>
     Public Sub GetAnnPnt_PicksMostCentredPointInsideConcaveOutline()
         TORTERIOMath.Tolerance = 0.001
         ' L of two 2-wide bars: x 0..10, y 0..2 and x 0..2, y 0..10. Its box centre (5,5) is
@@ -142,5 +176,15 @@ Public Class GeomKernelTests
         ' A flat outline and an empty one give no candidate, so no label point.
         Assert.Null(New TORTERIOPolygon(Pts(0, 0, 10, 0, 0, 0)).GetAnnPnt())
         Assert.Null(New TORTERIOPolygon(New TORTERIOPointList).GetAnnPnt())
+    End Sub
+
+    <Fact>
+    Public Sub GetAnnPnt_KeepsInsideCandidateOfEdgeWhoseRaysHitBothWays()
+        TORTERIOMath.Tolerance = 0.001
+        ' Strip x 0..1, y 0..10, joined to a block x 1..5, y 1..6 that goes on up as x 2..5 beside
+        ' a slot x 1..2 open at the top. The slot wall x = 2 hits x = 5 one way (inside point
+        ' (3.5,8), 1.5 from the outline) and x = 1 across the slot the other way.
+        Dim poly As New TORTERIOPolygon(Pts(0, 0, 1, 0, 1, 1, 5, 1, 5, 10, 2, 10, 2, 6, 1, 6, 1, 10, 0, 10, 0, 0))
+        AssertPoint(3.5, 8, poly.GetAnnPnt())
     End Sub
 End Class
