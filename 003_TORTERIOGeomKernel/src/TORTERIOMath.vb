@@ -624,7 +624,7 @@ L0:     If (Err.Number <> 0) Then
                         For tt As Integer = 1 To tInLinePoints.Count - 2
                             tTempArea2.Add(tInLinePoints(tt))
                         Next
-                        PolygonVertizesCorrection(t1Areas)
+                        PolygonVertizesCorrection(tTempArea2)
 
                         If Loop_Find(tTempArea2) Then
                             tInLinePoints.Reverse()
@@ -1494,7 +1494,7 @@ L1:             InAreaPnts += 1
                                             Dim toInsertIndex As Integer = 0
                                             Dim disttotest As Double
 
-                                            Do Until tlst.Count - 1 - toInsertIndex <> 0 OrElse tlst(tlst.Count - 1 - toInsertIndex).tempstr <> "X"
+                                            Do Until tlst.Count - 1 - toInsertIndex = 0 OrElse tlst(tlst.Count - 1 - toInsertIndex).tempstr <> "X"
                                                 toInsertIndex += 1
                                             Loop
                                             'end search for the last non "X" Point
@@ -3513,12 +3513,11 @@ L10:
 
                 Line3 = SplitLine(aLine, tSplitLine.Points)
                 If Not Line3 Is Nothing AndAlso Line3.Count > 1 Then
-                    Line2.Remove(tLine)
+                    Line2.Remove(aLine)
                     For Each tS As TORTERIOPointList In Line3
                         Line2.Add(tS)
 
                     Next
-                    Line2 = KillDoubleAreasVert(Line2)
                 End If
 
             Next
@@ -3758,6 +3757,9 @@ L0:
 
             If IslStart > 0 Then
                 For Cnt1 As Integer = 0 To IslStart
+                    upolyTheCoast.Points.Add(tpoly.Points(Cnt1))
+                Next
+                For Cnt1 As Integer = IslStart To IslEnd
                     upolyTheIsland.Points.Add(tpoly.Points(Cnt1))
                 Next
                 For Cnt1 As Integer = IslEnd + 1 To tpoly.Points.Count - 1

@@ -92,6 +92,20 @@ Public Class GeomKernelTests
     End Sub
 
     <Fact>
+    Public Sub SplitLineMulti_ReplacesAPieceThatALaterChildSplitsAgain()
+        TORTERIOMath.Tolerance = 0.001
+        ' The first child (x 2..4) leaves the piece x 4..10, which the second (x 6..8) splits again.
+        Dim childs As New List(Of TORTERIOPolygon) From {
+            New TORTERIOPolygon(Pts(2, -1, 4, -1, 4, 1, 2, 1, 2, -1)),
+            New TORTERIOPolygon(Pts(6, -1, 8, -1, 8, 1, 6, 1, 6, -1))}
+        Dim pieces = TORTERIOMath.SplitLineMulti(Pts(0, 0, 10, 0), childs)
+        Assert.Equal(5, pieces.Count)
+        For i As Integer = 0 To 4
+            AssertPts(Pts(2 * i, 0, 2 * i + 2, 0), pieces(i))
+        Next
+    End Sub
+
+    <Fact>
     Public Sub KilldoublePoints_OnlyLastTwoLeavesListWhoseLastTwoDiffer()
         TORTERIOMath.Tolerance = 0.001
         Dim line = Pts(0, 0, 1, 0, 2, 0)
@@ -152,6 +166,17 @@ Public Class GeomKernelTests
         Assert.Equal(1, TORTERIOMath.AddAlignmentPoints(a, b))
         AssertPts(Pts(0, 0, 4, 0, 4, 4, 0, 4, 0, 0), a)
         AssertPts(Pts(4, 0, 8, 0, 8, 4, 4, 4, 4, 0), b)
+    End Sub
+
+    <Fact>
+    Public Sub CleanIslandLines_SplitsAtAPinchAwayFromTheStart()
+        TORTERIOMath.Tolerance = 0.001
+        ' A 4 x 4 square with a 2 x 2 square on its corner (4,4), which the ring passes twice
+        ' (indexes 2 and 6): the part between them is the island, the rest the coast.
+        Dim parts = TORTERIOMath.CleanIslandLines(New TORTERIOPolygon(Pts(0, 0, 4, 0, 4, 4, 6, 4, 6, 6, 4, 6, 4, 4, 0, 4, 0, 0)))
+        Assert.Equal(2, parts.Count)
+        AssertPts(Pts(4, 4, 6, 4, 6, 6, 4, 6, 4, 4), parts(0).Points)
+        AssertPts(Pts(0, 0, 4, 0, 4, 4, 0, 4, 0, 0), parts(1).Points)
     End Sub
 
     <Fact>
