@@ -303,7 +303,7 @@ Public Class EPCPotentialNode
     End Function
 
     Public Shared Function ClonePotentialmap(tPotMap(,) As EPCPotentialNode) As EPCPotentialNode(,)
-        ' VB array bounds are upper bounds, so the copy takes the source's lengths less one.
+        ' VB array bounds are upper bounds, so each is the source's length less one.
         Dim result(tPotMap.GetLength(0) - 1, tPotMap.GetLength(1) - 1) As EPCPotentialNode
         For i As Integer = 0 To tPotMap.GetLength(0) - 1
             For k As Integer = 0 To tPotMap.GetLength(1) - 1
