@@ -17,6 +17,11 @@ Public Class ModelTests
         Return New EPCGate With {.FromRoomID = fromRoom, .ToRoomID = toRoom, .Position = New TORTERIOPoint(0, 0)}
     End Function
 
+    Private Shared Function ModelSpaceBlocks(tr As Transaction, db As Database) As List(Of BlockReference)
+        Dim ms As BlockTableRecord = TORTERIOAcTools.getModelSpace(tr, db, OpenMode.ForRead)
+        Return ms.Cast(Of ObjectId).Select(Function(id) tr.GetObject(id, OpenMode.ForRead)).OfType(Of BlockReference).ToList
+    End Function
+
     <Fact>
     Public Sub GenPathsFromSafeGate_ReachesEveryStartGateWithoutEnteringARoomTwice()
         ' Corridor c leads out through the safe gate; a and b open onto c and onto each other.
@@ -43,8 +48,7 @@ Public Class ModelTests
         Dim doc = Application.DocumentManager.Add("gates.dwg")
         Plans.DrawPlan(doc, 1)
         Using tr As Transaction = doc.Database.TransactionManager.StartTransaction
-            Dim ms As BlockTableRecord = TORTERIOAcTools.getModelSpace(tr, doc.Database, OpenMode.ForRead)
-            Dim blocks = ms.Cast(Of ObjectId).Select(Function(id) tr.GetObject(id, OpenMode.ForRead)).OfType(Of BlockReference).ToList
+            Dim blocks = ModelSpaceBlocks(tr, doc.Database)
 
             Dim doorBlk = blocks.First(Function(b) b.Name = tconfig.GateBlockName)
             Dim door = EPCGate.GateFromBlk(tr, doorBlk, tconfig)
@@ -64,8 +68,7 @@ Public Class ModelTests
         Dim doc = Application.DocumentManager.Add("room.dwg")
         Plans.DrawPlan(doc, 1)
         Using tr As Transaction = doc.Database.TransactionManager.StartTransaction
-            Dim ms As BlockTableRecord = TORTERIOAcTools.getModelSpace(tr, doc.Database, OpenMode.ForRead)
-            Dim blk = ms.Cast(Of ObjectId).Select(Function(id) tr.GetObject(id, OpenMode.ForRead)).OfType(Of BlockReference).First(Function(b) b.Position.X = 7.5 AndAlso b.Name = Plans.RoomBlockName)
+            Dim blk = ModelSpaceBlocks(tr, doc.Database).First(Function(b) b.Position.X = 7.5 AndAlso b.Name = Plans.RoomBlockName)
             Dim outline As New TORTERIOPointList From {New TORTERIOPoint(5, 2), New TORTERIOPoint(10, 2), New TORTERIOPoint(10, 7), New TORTERIOPoint(5, 7), New TORTERIOPoint(5, 2)}
             Dim b2 As New EPCRoom(blk, outline, tr, tconfig)
             Dim doorIn = Gate("b1", "b2"), doorOut = Gate("b2", "gang")
