@@ -246,7 +246,7 @@ Public Class EPCModel
                                 ' Two vertices coincide. If the next vertex of sroom also matches
                                 ' the neighbour's next or previous vertex, the edge is shared,
                                 ' whichever way either polygon winds.
-                                If TORTERIOMath.GetDist2d(sroom.Points(i), n.Points(j)) < mmath.Tolerance Then
+                                If TORTERIOMath.GetDist2d(sroom.Points(i), n.Points(j)) < TORTERIOMath.Tolerance Then
                                     Dim pj As TORTERIOPoint = sroom.Points(i + 1)
                                     Dim pjnext As TORTERIOPoint = n.Points(j + 1)
                                     Dim pjlast As TORTERIOPoint
@@ -256,9 +256,9 @@ Public Class EPCModel
                                         pjlast = n.Points(n.Points.Count - 1)
                                     End If
                                     Dim found As Boolean = False
-                                    If TORTERIOMath.GetDist2d(pj, pjnext) < mmath.Tolerance Then
+                                    If TORTERIOMath.GetDist2d(pj, pjnext) < TORTERIOMath.Tolerance Then
                                         found = True
-                                    ElseIf TORTERIOMath.GetDist2d(pj, pjlast) < mmath.Tolerance Then
+                                    ElseIf TORTERIOMath.GetDist2d(pj, pjlast) < TORTERIOMath.Tolerance Then
                                         found = True
                                     End If
                                     If found Then
@@ -475,7 +475,7 @@ Public Class EPCModel
         For i = 0 To path.Count - 3
             Dim anglea As Double = TORTERIOMath.AngleFromXAxis(path(i), path(i + 1))
             Dim angleb As Double = TORTERIOMath.AngleFromXAxis(path(i + 1), path(i + 2))
-            If Not mmath.CmpVal(anglea, angleb) Then
+            If Not TORTERIOMath.CmpVal(anglea, angleb) Then
                 OptimizePath.Add(path(i + 1))
             End If
         Next
@@ -502,7 +502,7 @@ Public Class EPCModel
         For i = 0 To path.Count - 3
             Dim anglea As Double = TORTERIOMath.AngleFromXAxis(path(i), path(i + 1))
             Dim angleb As Double = TORTERIOMath.AngleFromXAxis(path(i + 1), path(i + 2))
-            If Not mmath.CmpVal(anglea, angleb) Then
+            If Not TORTERIOMath.CmpVal(anglea, angleb) Then
                 OptimizePath.Add(path(i + 1))
             End If
         Next

@@ -95,7 +95,7 @@ Public Class EPCRoom
         Dim common As Integer = 0
         For i = 0 To Points.Count - 1
             For z = 0 To troom.Points.Count - 1
-                If TORTERIOMath.GetDist2d(Points(i), troom.Points(z)) < mmath.Tolerance Then
+                If TORTERIOMath.GetDist2d(Points(i), troom.Points(z)) < TORTERIOMath.Tolerance Then
                     common += 1
                 End If
             Next

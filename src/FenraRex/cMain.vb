@@ -622,7 +622,7 @@ Public Class cMain
                                     ' Colour is chosen by the potential as a percentage of the
                                     ' room's highest finite potential. For example, PotVal 3 with
                                     ' a maximum of 12 gives 25.
-                                    tblk.Color = mmath.GetColorByValue(tpot.PotVal / maxpot * 100)
+                                    tblk.Color = TORTERIOMath.GetColorByValue(tpot.PotVal / maxpot * 100)
 
                                     blist.Add(blkid)
                                 End If
