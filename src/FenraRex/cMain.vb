@@ -17,12 +17,9 @@ Public Class cMain
     <CommandMethod("FenraRex", CommandFlags.Modal Or CommandFlags.NoPaperSpace)>
     Public Sub GeosiExportPnts()
         Dim TrAct As Transaction = Nothing
-        Dim IsLocked As Boolean
         Dim DocLock As DocumentLock = Nothing
 
         Try
-
-            Dim Ret As Boolean = True
 
 
             Dim Doc As Document = Application.DocumentManager.MdiActiveDocument
@@ -49,12 +46,9 @@ Public Class cMain
     <CommandMethod("TORTERIO_CAEM_GenerateGates", CommandFlags.Modal Or CommandFlags.NoPaperSpace)>
     Public Sub TORTERIO_CAEM_GenerateGates()
         Dim TrAct As Transaction = Nothing
-        Dim IsLocked As Boolean
         Dim DocLock As DocumentLock = Nothing
 
         Try
-
-            Dim Ret As Boolean = True
 
 
             Dim Doc As Document = Application.DocumentManager.MdiActiveDocument
@@ -144,13 +138,10 @@ Public Class cMain
     <CommandMethod("TORTERIO_CAEM_GenAlignmentPoints", CommandFlags.Modal Or CommandFlags.NoPaperSpace)>
     Public Sub TORTERIO_CAEM_GenAlignmentPoints()
         Dim TrAct As Transaction = Nothing
-        Dim IsLocked As Boolean
         Dim DocLock As DocumentLock = Nothing
         Dim tconfig As New cConfig
 
         Try
-
-            Dim Ret As Boolean = True
 
             Dim Doc As Document = Application.DocumentManager.MdiActiveDocument
             TrAct = Doc.Database.TransactionManager.StartTransaction
@@ -166,7 +157,6 @@ Public Class cMain
                         Dim acplcurv As Curve = DirectCast(Ent, Curve)
                         Dim t = TORTERIOCurveSegmented.CurveToPoints_SegArcsOnly(acplcurv, tconfig.Tolerance, tconfig.Tolerance)
                         Dim RN As New TORTERIOPointList
-                        Dim blk As BlockReference = Nothing
 
                         For Each tval As Point3d In t
                             RN.Add(New TORTERIOPoint(tval.X, tval.Y))
@@ -228,13 +218,10 @@ Public Class cMain
     <CommandMethod("TORTERIO_CAEM_FluchtwegUpdatel", CommandFlags.Modal Or CommandFlags.NoPaperSpace)>
     Public Sub TORTERIO_CAEM_FluchtwegUpdatel()
         Dim TrAct As Transaction = Nothing
-        Dim IsLocked As Boolean
         Dim DocLock As DocumentLock = Nothing
         Dim tconfig As New cConfig
 
         Try
-
-            Dim Ret As Boolean = True
 
             Dim Doc As Document = Application.DocumentManager.MdiActiveDocument
             TrAct = Doc.Database.TransactionManager.StartTransaction
@@ -260,13 +247,10 @@ Public Class cMain
     <CommandMethod("TORTERIO_CAEM_RouteFromSafePointAll", CommandFlags.Modal Or CommandFlags.NoPaperSpace)>
     Public Sub TORTERIO_CAEM_RouteFromSafePointAll()
         Dim TrAct As Transaction = Nothing
-        Dim IsLocked As Boolean
         Dim DocLock As DocumentLock = Nothing
         Dim tconfig As New cConfig
 
         Try
-
-            Dim Ret As Boolean = True
 
             Dim Doc As Document = Application.DocumentManager.MdiActiveDocument
             TrAct = Doc.Database.TransactionManager.StartTransaction
@@ -482,13 +466,10 @@ Public Class cMain
     <CommandMethod("TORTERIO_CAEM_RouteFromSafePoint", CommandFlags.Modal Or CommandFlags.NoPaperSpace)>
     Public Sub TORTERIO_CAEM_RouteFromSafePoint()
         Dim TrAct As Transaction = Nothing
-        Dim IsLocked As Boolean
         Dim DocLock As DocumentLock = Nothing
         Dim tconfig As New cConfig
 
         Try
-
-            Dim Ret As Boolean = True
 
             Dim Doc As Document = Application.DocumentManager.MdiActiveDocument
             TrAct = Doc.Database.TransactionManager.StartTransaction
@@ -545,13 +526,10 @@ Public Class cMain
     <CommandMethod("TORTERIO_CAEM_PotentialMapAll", CommandFlags.Modal Or CommandFlags.NoPaperSpace)>
     Public Sub TORTERIO_CAEM_PotentialMapAll()
         Dim TrAct As Transaction = Nothing
-        Dim IsLocked As Boolean
         Dim DocLock As DocumentLock = Nothing
         Dim tconfig As New cConfig
 
         Try
-
-            Dim Ret As Boolean = True
 
             Dim Doc As Document = Application.DocumentManager.MdiActiveDocument
             TrAct = Doc.Database.TransactionManager.StartTransaction
@@ -609,7 +587,6 @@ Public Class cMain
                         Next
                     Next
                     Dim lid As ObjectId = TORTERIOAcTools.createLayer(TrAct, Doc.Database, tconfig.Pot_MarkblockLayer, 7, -1, 0, "", True, True, 0)
-                    Dim blist As New ObjectIdCollection
                     For ix = 0 To maxx
                         For iy = 0 To maxy
                             Dim tpot As EPCPotentialNode = tpnts(ix, iy)
@@ -624,7 +601,6 @@ Public Class cMain
                                     ' a maximum of 12 gives 25.
                                     tblk.Color = TORTERIOMath.GetColorByValue(tpot.PotVal / maxpot * 100)
 
-                                    blist.Add(blkid)
                                 End If
                             End If
                         Next
@@ -671,13 +647,10 @@ Public Class cMain
     Public Sub TORTERIO_CAEM_auswertung()
         Dim TrAct As Transaction = Nothing
         Dim exFile As ExcelPackage = Nothing
-        Dim IsLocked As Boolean
         Dim DocLock As DocumentLock = Nothing
         Dim tconfig As New cConfig
 
         Try
-
-            Dim Ret As Boolean = True
 
             Dim Doc As Document = Application.DocumentManager.MdiActiveDocument
             TrAct = Doc.Database.TransactionManager.StartTransaction
@@ -769,13 +742,10 @@ Public Class cMain
     <CommandMethod("TORTERIO_CAEM_FindSafegates", CommandFlags.Modal Or CommandFlags.NoPaperSpace)>
     Public Sub TORTERIO_CAEM_FindSafegates()
         Dim TrAct As Transaction = Nothing
-        Dim IsLocked As Boolean
         Dim DocLock As DocumentLock = Nothing
         Dim tconfig As New cConfig
 
         Try
-
-            Dim Ret As Boolean = True
 
             Dim Doc As Document = Application.DocumentManager.MdiActiveDocument
             TrAct = Doc.Database.TransactionManager.StartTransaction
@@ -853,7 +823,6 @@ Public Class cMain
 
 
         Dim tGateSel As SelectionSet
-        Dim tsel As SelectionSet
         Dim tselrooms As SelectionSet
         Dim tselpolys As SelectionSet
         tGateSel = TORTERIOAcTools.getSelectionSet_ByBlockNames(doc.Editor, tconfig.GateBlockName, tconfig.GateBlockLayer, True, False, "")
@@ -944,7 +913,6 @@ Public Class cMain
                     If TypeOf blkent Is Hatch Then
                         Dim thatch As Hatch = CType(blkent, Hatch)
                         Dim oc = getHatchOutlines(ta, thatch)
-                        blkent = thatch
                         For Each blkent2 As Entity In oc
                             If TypeOf blkent2 Is Curve Then
                                 Dim acplcurv As Curve = DirectCast(blkent2, Curve)
@@ -1004,10 +972,9 @@ Public Class cMain
         If Not Walllayer Is Nothing AndAlso Walllayer.Count > 0 Then
             Dim Hatchlist As DBObjectCollection = TORTERIOAcTools.SelectionSet_to_DBObjectCollection(Walllayer, ta, OpenMode.ForWrite)
             For Each Hach As Hatch In Hatchlist
-                For Each Entity0 In getHatchOutlines(ta, Hach)
-                    Dim Entity As Object = Entity0
+                For Each outline In getHatchOutlines(ta, Hach)
                     Dim RN As New TORTERIOPointList
-                    Dim tTP As Point3dCollection = TORTERIOCurveSegmented.CurveToPoints_SegArcsOnly(Entity, tconfig.Tolerance, tconfig.Tolerance)
+                    Dim tTP As Point3dCollection = TORTERIOCurveSegmented.CurveToPoints_SegArcsOnly(outline, tconfig.Tolerance, tconfig.Tolerance)
                     For Each tval As Point3d In tTP
                         RN.Add(New TORTERIOPoint(tval.X, tval.Y, 0))
                     Next
@@ -1040,7 +1007,7 @@ Public Class cMain
                 If Hatch.NumberOfLoops > 0 Then
 
                     For HC = 0 To Hatch.NumberOfLoops - 1
-                        Dim HL As HatchLoop = CType(Hatch.GetLoopAt(HC), HatchLoop)
+                        Dim HL As HatchLoop = Hatch.GetLoopAt(HC)
                         If HL.IsPolyline = True Then
                             Dim ACP As New Polyline
                             For Each PL As BulgeVertex In HL.Polyline
