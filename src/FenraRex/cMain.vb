@@ -47,6 +47,7 @@ Public Class cMain
     Public Sub TORTERIO_CAEM_GenerateGates()
         Dim TrAct As Transaction = Nothing
         Dim DocLock As DocumentLock = Nothing
+        Dim tconfig As New cConfig
 
         Try
 
@@ -56,17 +57,12 @@ Public Class cMain
             Dim Ms As BlockTableRecord = TORTERIOAcTools.getModelSpace(TrAct, Doc.Database, OpenMode.ForWrite)
 
 
-            Dim tsellayer As String = "ARRARAID-G-------0--"
-            Dim tInsertlayerid As ObjectId = TORTERIOAcTools.createLayer(TrAct, Doc.Database, "FWSYNODE-B-------G--", 7, -1, 0, "", True, True, 0)
-
-
-            Dim tInsertBlockName As String = "BS_FW_START"
-            Dim tTol As Double = 0.01
+            Dim tInsertlayerid As ObjectId = TORTERIOAcTools.createLayer(TrAct, Doc.Database, tconfig.StartBlockLayer, 7, -1, 0, "", True, True, 0)
 
 
             ' Every entity on the layer is selected, but only curves become polygons. One
             ' BS_FW_START block is inserted at each polygon's GetAnnPnt.
-            Dim tsel As SelectionSet = TORTERIOAcTools.getSelectionSet_ByObjectType(Doc.Editor, "*", tsellayer, True, False, "")
+            Dim tsel As SelectionSet = TORTERIOAcTools.getSelectionSet_ByObjectType(Doc.Editor, "*", tconfig.RoomPolyLayer, True, False, "")
             Dim POLYCol As DBObjectCollection = TORTERIOAcTools.SelectionSet_to_DBObjectCollection(tsel, TrAct, OpenMode.ForRead)
             Dim tPolys As New List(Of TORTERIOPolygon)
             If Not tsel Is Nothing Then
@@ -74,7 +70,7 @@ Public Class cMain
                     For Each Ent As Entity In POLYCol
                         If TypeOf Ent Is Curve Then
                             Dim tCurve As Curve = DirectCast(Ent, Curve)
-                            Dim t = TORTERIOCurveSegmented.CurveToPoints_SegArcsOnly(tCurve, tTol, tTol)
+                            Dim t = TORTERIOCurveSegmented.CurveToPoints_SegArcsOnly(tCurve, tconfig.Tolerance, tconfig.Tolerance)
                             Dim tPnts As New TORTERIOPointList
                             For Each p As Point3d In t
                                 tPnts.Add(New TORTERIOPoint(p.X, p.Y))
@@ -86,7 +82,7 @@ Public Class cMain
 
                     For Each tPolygon In tPolys
                         Dim tAnnPnt As TORTERIOPoint = tPolygon.GetAnnPnt
-                        TORTERIOAcTools.BlockRefInsert(TrAct, Ms, tInsertBlockName, New Point3d(tAnnPnt.x, tAnnPnt.y, 0), tInsertlayerid, New Scale3d(1, 1, 1), 0, True, MsgTypes.All)
+                        TORTERIOAcTools.BlockRefInsert(TrAct, Ms, tconfig.StartBlockName, New Point3d(tAnnPnt.x, tAnnPnt.y, 0), tInsertlayerid, New Scale3d(1, 1, 1), 0, True, MsgTypes.All)
                     Next
                 End If
             End If
