@@ -175,8 +175,8 @@ Public Class EPCModel
                     ' avoids a one- or two-node loop, which would make
                     ' InfosToNextPotpoints recurse without end. Otherwise a later path overwrites
                     ' the link left by an earlier one.
-                    If epnt IsNot nextpnt AndAlso (nextpnt.NextSegmenPointt Is Nothing OrElse TORTERIOMath.GetDist2d(nextpnt.NextSegmenPointt.Position, epnt.Position) >= tconfig.Tolerance) Then
-                        epnt.NextSegmenPointt = nextpnt
+                    If epnt IsNot nextpnt AndAlso (nextpnt.NextSegmentPoint Is Nothing OrElse TORTERIOMath.GetDist2d(nextpnt.NextSegmentPoint.Position, epnt.Position) >= tconfig.Tolerance) Then
+                        epnt.NextSegmentPoint = nextpnt
                     End If
                 End If
             Next
@@ -214,15 +214,15 @@ Public Class EPCModel
         Next
     End Sub
     ''' <summary>
-    ''' Walks the NextSegmenPointt chain from a room's start node toward the exit. It adds the
+    ''' Walks the NextSegmentPoint chain from a room's start node toward the exit. It adds the
     ''' room's persons to each node and records the node in the room's EPCPotNodes. Recursion depth
     ''' equals the chain length.
     ''' </summary>
     Private Function InfosToNextPotpoints(tpotpoint As EPCPathSegmentPoint, troom As EPCRoom)
         tpotpoint.PersCnt += troom.PersCount
-        If Not tpotpoint.NextSegmenPointt Is Nothing Then
-            troom.EPCPotNodes.Add(tpotpoint.NextSegmenPointt)
-            InfosToNextPotpoints(tpotpoint.NextSegmenPointt, troom)
+        If Not tpotpoint.NextSegmentPoint Is Nothing Then
+            troom.EPCPotNodes.Add(tpotpoint.NextSegmentPoint)
+            InfosToNextPotpoints(tpotpoint.NextSegmentPoint, troom)
         End If
     End Function
     Private Function GetPointByPosition(pos As TORTERIOPoint, tnodes As List(Of EPCPathSegmentPoint)) As EPCPathSegmentPoint
@@ -736,7 +736,7 @@ Public Class EPCModel
     Public Shared Function GetWidthForPoint(tconfig As cConfig, tmodel As EPCModel, tpnt As TORTERIOPoint) As Double
         Dim troom As EPCRoom = tmodel.GetRoom2Point(tpnt)
         If Not troom Is Nothing Then
-            Dim maxwidth As Double = Double.MaxValue
+            Dim minwidth As Double = Double.MaxValue
             ' Turns a 2000-long line centred on the point through 0 to 180 degrees in 1 degree
             ' steps. The shortest wall-to-wall chord is taken as the width. Example: in a corridor
             ' 1.2 wide, the vertical line gives 1.2.
@@ -756,14 +756,14 @@ Public Class EPCModel
                 Dim pIntersection2 As TORTERIOPoint = TORTERIOMath.IntersectionWithArea(line2, troom.Points)
                 If Not pIntersection1 Is Nothing AndAlso Not pIntersection2 Is Nothing Then
                     Dim tdist As Double = TORTERIOMath.GetDist2d(pIntersection1, pIntersection2)
-                    If tdist < maxwidth Then
-                        maxwidth = tdist
+                    If tdist < minwidth Then
+                        minwidth = tdist
                     End If
                 End If
             Next
             ' Stays Double.MaxValue if no direction hits the outline on both sides within 1000.
             ' The width is 0 when the point lies in no room.
-            Return maxwidth
+            Return minwidth
         Else
             Return 0
         End If

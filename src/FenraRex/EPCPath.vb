@@ -131,7 +131,7 @@ Public Class EPCPath
 End Class
 
 Public Class EPCPathSegmentPoint
-    Property NextSegmenPointt As EPCPathSegmentPoint
+    Property NextSegmentPoint As EPCPathSegmentPoint
     ''' <summary>
     ''' Anzahl der Personen die sich auf dem Streckenelement auf dem Fluchtweg befinden.
     ''' </summary>
@@ -154,8 +154,8 @@ Public Class EPCPathSegmentPoint
     Property WidthPntL As TORTERIOPoint
     Property WidthPntR As TORTERIOPoint
 
-    Public Sub New(tpositon As TORTERIOPoint)
-        Position = tpositon
+    Public Sub New(tposition As TORTERIOPoint)
+        Position = tposition
     End Sub
 End Class
 

@@ -309,10 +309,10 @@ Public Class cMain
 
 
             For Each SegPoint In tmodel.PotentialSegNodes
-                If Not SegPoint.NextSegmenPointt Is Nothing Then
+                If Not SegPoint.NextSegmentPoint Is Nothing Then
                     Dim Layerid As ObjectId = TORTERIOAcTools.createLayer(TrAct, Doc.Database, tconfig.PotNodesPolyLayer, 6, -1, 0, "", True, True, 0)
-                    Dim tLen As Double = TORTERIOMath.GetDist2d(SegPoint.Position, SegPoint.NextSegmenPointt.Position)
-                    Dim tAngle As Double = TORTERIOMath.AngleFromXAxis(SegPoint.Position, SegPoint.NextSegmenPointt.Position)
+                    Dim tLen As Double = TORTERIOMath.GetDist2d(SegPoint.Position, SegPoint.NextSegmentPoint.Position)
+                    Dim tAngle As Double = TORTERIOMath.AngleFromXAxis(SegPoint.Position, SegPoint.NextSegmentPoint.Position)
                     Dim tPersCnt As Integer = SegPoint.PersCnt
                     ' The POTSegment block is scaled by segment length in X and by person count in
                     ' Y, and rotated along the segment. This turns it into a bar that reaches the
@@ -353,8 +353,8 @@ Public Class cMain
                         ' persons give 0.5. The last vertex uses its own count at both ends.
                         NewPoly.AddVertexAt(padd, New Point2d(SegPoint.Position.x, SegPoint.Position.y), 0, SegPoint.PersCnt * 0.02, SegPointn.PersCnt * 0.02)
                     Next
-                    Dim paalid As ObjectId = TORTERIOAcTools.createLayer(TrAct, Doc.Database, tconfig.PotNodesGesPolyLayer, 5, -1, 0, "", True, True, 0)
-                    NewPoly.LayerId = paalid
+                    Dim Layerid As ObjectId = TORTERIOAcTools.createLayer(TrAct, Doc.Database, tconfig.PotNodesGesPolyLayer, 5, -1, 0, "", True, True, 0)
+                    NewPoly.LayerId = Layerid
                     Ms.AppendEntity(NewPoly)
                     TrAct.AddNewlyCreatedDBObject(NewPoly, True)
 
@@ -408,24 +408,24 @@ Public Class cMain
                 ' Only entries that really are EPCStartgate are processed. Results go onto the
                 ' block of the room the start gate leads from.
                 If TypeOf tStartgate Is EPCStartgate Then
-                    Dim tSatrtg As EPCStartgate = tStartgate
-                    Dim tparentroom As EPCRoom = tmodel.GetRoomByID(tSatrtg.FromRoomID)
+                    Dim startgate As EPCStartgate = tStartgate
+                    Dim tparentroom As EPCRoom = tmodel.GetRoomByID(startgate.FromRoomID)
                     If Not tparentroom Is Nothing Then
-                        If Not tSatrtg.Paths Is Nothing Then
+                        If Not startgate.Paths Is Nothing Then
                             ' FW_ANZAHL is 0 when the start gate has no path list at all.
-                            TORTERIOAcTools.BlockRefSetAttValue(TrAct, tparentroom.blk.AttributeCollection, "FW_ANZAHL", tSatrtg.Paths.Count, False, False)
+                            TORTERIOAcTools.BlockRefSetAttValue(TrAct, tparentroom.blk.AttributeCollection, "FW_ANZAHL", startgate.Paths.Count, False, False)
                         Else
                             TORTERIOAcTools.BlockRefSetAttValue(TrAct, tparentroom.blk.AttributeCollection, "FW_ANZAHL", 0, False, False)
                         End If
 
 
-                        Dim tpatshorted As List(Of EPCPath) = tSatrtg.GetPathsSortedByLength
-                        If Not tpatshorted Is Nothing Then
+                        Dim tsortedpaths As List(Of EPCPath) = startgate.GetPathsSortedByLength
+                        If Not tsortedpaths Is Nothing Then
                             ' Attributes are numbered from 1 in the order GetPathsSortedByLength
                             ' returns. Length and minimum width are written with one decimal.
-                            For ipath = 0 To tpatshorted.Count - 1
-                                TORTERIOAcTools.BlockRefSetAttValue(TrAct, tparentroom.blk.AttributeCollection, "FW_LAENGE_" & (ipath + 1), tpatshorted(ipath).Length.ToString("0.0"), False, False)
-                                TORTERIOAcTools.BlockRefSetAttValue(TrAct, tparentroom.blk.AttributeCollection, "FW_BREITE_" & (ipath + 1), tpatshorted(ipath).Minwidth.ToString("0.0"), False, False)
+                            For ipath = 0 To tsortedpaths.Count - 1
+                                TORTERIOAcTools.BlockRefSetAttValue(TrAct, tparentroom.blk.AttributeCollection, "FW_LAENGE_" & (ipath + 1), tsortedpaths(ipath).Length.ToString("0.0"), False, False)
+                                TORTERIOAcTools.BlockRefSetAttValue(TrAct, tparentroom.blk.AttributeCollection, "FW_BREITE_" & (ipath + 1), tsortedpaths(ipath).Minwidth.ToString("0.0"), False, False)
                             Next
                         End If
 
@@ -679,10 +679,9 @@ Public Class cMain
 
 
             Dim tempattlist As New StringDictionary
-            Dim currowindex As Integer = 5
             ' Row 1 holds the attribute tags used as column headers, so room rows start at row 2,
             ' one row per room in model order.
-            Dim currgatevolindex As Integer = 2
+            Dim currowindex As Integer = 2
             ' Header cells are read from column A onward, at most 100 columns (through "CV").
             ' Reading stops at the first empty header. StringDictionary stores keys lower-cased,
             ' and Add throws on a repeated header. In that case the command ends before anything
@@ -709,12 +708,12 @@ Public Class cMain
                     ' Numeric attribute text is stored as a number so Excel can calculate with it.
                     ' All other text is stored as it is.
                     If IsNumeric(atval) Then
-                        excSheet.Cells(tempattlist(akey) & currgatevolindex).Value = Val(atval)
+                        excSheet.Cells(tempattlist(akey) & currowindex).Value = Val(atval)
                     Else
-                        excSheet.Cells(tempattlist(akey) & currgatevolindex).Value = atval
+                        excSheet.Cells(tempattlist(akey) & currowindex).Value = atval
                     End If
                 Next
-                currgatevolindex += 1
+                currowindex += 1
             Next
             exFile.Save()
 
@@ -961,12 +960,12 @@ Public Class cMain
         End If
 
 
-        Dim Walllayer As SelectionSet
+        Dim tselWalls As SelectionSet
         ' Only hatches on the inner wall layer count as walls. Each hatch outline becomes one
         ' obstacle.
-        Walllayer = TORTERIOAcTools.getSelectionSet_ByObjectType(doc.Editor, "Hatch", tconfig.InnenwandLayer, True, False, "")
-        If Not Walllayer Is Nothing AndAlso Walllayer.Count > 0 Then
-            Dim Hatchlist As DBObjectCollection = TORTERIOAcTools.SelectionSet_to_DBObjectCollection(Walllayer, ta, OpenMode.ForWrite)
+        tselWalls = TORTERIOAcTools.getSelectionSet_ByObjectType(doc.Editor, "Hatch", tconfig.InnenwandLayer, True, False, "")
+        If Not tselWalls Is Nothing AndAlso tselWalls.Count > 0 Then
+            Dim Hatchlist As DBObjectCollection = TORTERIOAcTools.SelectionSet_to_DBObjectCollection(tselWalls, ta, OpenMode.ForWrite)
             For Each Hach As Hatch In Hatchlist
                 For Each outline In getHatchOutlines(ta, Hach)
                     Dim RN As New TORTERIOPointList
@@ -1045,16 +1044,16 @@ Public Class cMain
                                                         Dim CAC As Arc
                                                         Dim EndangleN As Double = CAC2d.EndAngle
                                                         Dim StartAngleN As Double = CAC2d.StartAngle
-                                                        Dim tnvecor As New Vector3d(0, 0, 1)
+                                                        Dim tnvector As New Vector3d(0, 0, 1)
                                                         ' For clockwise arcs, both angles are shifted by 180
                                                         ' degrees and the normal is flipped to -Z before the
                                                         ' Arc is built.
                                                         If CAC2d.IsClockWise Then
                                                             StartAngleN = CAC2d.StartAngle - 180 * (Math.PI / 180)
                                                             EndangleN = CAC2d.EndAngle - 180 * (Math.PI / 180)
-                                                            tnvecor = New Vector3d(0, 0, -1)
+                                                            tnvector = New Vector3d(0, 0, -1)
                                                         End If
-                                                        CAC = New Arc(New Point3d(CAC2d.Center.X, CAC2d.Center.Y, 0), tnvecor, CAC2d.Radius, StartAngleN, EndangleN)
+                                                        CAC = New Arc(New Point3d(CAC2d.Center.X, CAC2d.Center.Y, 0), tnvector, CAC2d.Radius, StartAngleN, EndangleN)
                                                         ObjCol.Add(CAC)
                                                     Else
                                                         Dim CAC As New Circle(New Point3d(CAC2d.Center.X, CAC2d.Center.Y, 0), New Vector3d(0, 0, 1), CAC2d.Radius)
