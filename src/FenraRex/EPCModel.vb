@@ -25,7 +25,7 @@ Public Class EPCModel
         For Each troom In Rooms
             ' The lowercased argument is compared with troom.ID as stored, so IDs in Rooms must be
             ' lowercase to match.
-            If troom.ID = id.ToLower.ToLower Then
+            If troom.ID = id.ToLower Then
                 Return troom
             End If
         Next
@@ -33,7 +33,7 @@ Public Class EPCModel
     Public Function GetStartGateInRoom(RoomId As String) As EPCStartgate
         For Each star In Startgates
             ' Both sides are lowercased, so this match ignores case.
-            If star.RoomID.ToLower = RoomId.ToLower.ToLower Then
+            If star.RoomID.ToLower = RoomId.ToLower Then
                 Return star
             End If
         Next
@@ -263,7 +263,6 @@ Public Class EPCModel
                                     End If
                                     If found Then
                                         Dim pit As TORTERIOPoint = sroom.Points(i)
-                                        Dim posit As TORTERIOPoint = pj
                                         Dim mpoint As TORTERIOPoint = New TORTERIOPoint((sroom.Points(i).x + pj.x) / 2, (sroom.Points(i).y + pj.y) / 2)
                                         Dim pnearestgate As EPCGate = Me.GetNearestGatetoPoint(mpoint)
                                         Dim toGdist As Double = TORTERIOMath.GetDist2d(mpoint, pnearestgate.Position)
@@ -285,7 +284,7 @@ Public Class EPCModel
                                             gate2.Position = mpoint
                                             gate2.isVirtualGate = True
                                             Gates.Add(gate2)
-                                            Dim newdist As Double = TORTERIOMath.GetDist2d(pit, posit)
+                                            Dim newdist As Double = TORTERIOMath.GetDist2d(pit, pj)
                                             If newdist > tconfig.MaxvirtDoordist Then
                                                 ' CInt rounds half to even. Example: a wall of 5
                                                 ' with MaxvirtDoordist 2 gives 5/2 = 2.5, which
@@ -293,7 +292,7 @@ Public Class EPCModel
                                                 ' and 5.0 from pit, the last one on the far vertex.
                                                 Dim numsteps As Integer = CInt(newdist / tconfig.MaxvirtDoordist)
                                                 Dim tincrement As Double = newdist / numsteps
-                                                Dim angle As Double = TORTERIOMath.AngleFromXAxis(pit, posit)
+                                                Dim angle As Double = TORTERIOMath.AngleFromXAxis(pit, pj)
                                                 For idx = 0 To numsteps - 1
                                                     ' The offset is built along the x-axis from pit and
                                                     ' then turned by the wall's angle, so the points
@@ -467,8 +466,6 @@ Public Class EPCModel
     End Function
 
     Public Function OptimizePath(path As TORTERIOPointList, troom As EPCRoom) As TORTERIOPointList
-        Dim modelchanged As Boolean = True
-        Dim idx As Integer = 0
         OptimizePath = New TORTERIOPointList
         OptimizePath.Add(path(0))
         ' The first pass removes straight-run points as in the overload below.
@@ -741,16 +738,15 @@ Public Class EPCModel
             ' steps. The shortest wall-to-wall chord is taken as the width. Example: in a corridor
             ' 1.2 wide, the vertical line gives 1.2.
             For i = 0 To 180
-                Dim mpoint As TORTERIOPoint = tpnt
                 Dim P1 As New TORTERIOPoint(tpnt.x + 1000, tpnt.y)
                 Dim P2 As New TORTERIOPoint(tpnt.x - 1000, tpnt.y)
-                P1 = TORTERIOMath.RotateVector(mpoint, P1, (i / 180) * Math.PI)
-                P2 = TORTERIOMath.RotateVector(mpoint, P2, (i / 180) * Math.PI)
+                P1 = TORTERIOMath.RotateVector(tpnt, P1, (i / 180) * Math.PI)
+                P2 = TORTERIOMath.RotateVector(tpnt, P2, (i / 180) * Math.PI)
                 Dim line1 As New TORTERIOPointList
-                line1.Add(mpoint)
+                line1.Add(tpnt)
                 line1.Add(P1)
                 Dim line2 As New TORTERIOPointList
-                line2.Add(mpoint)
+                line2.Add(tpnt)
                 line2.Add(P2)
                 Dim pIntersection1 As TORTERIOPoint = TORTERIOMath.IntersectionWithArea(line1, troom.Points)
                 Dim pIntersection2 As TORTERIOPoint = TORTERIOMath.IntersectionWithArea(line2, troom.Points)

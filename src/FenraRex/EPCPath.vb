@@ -53,7 +53,7 @@ Public Class EPCPath
     Public Function WasAllreadyinRoom(RoomID As String) As Boolean
         For Each gate In gates
             ' Only the rooms a gate leads into are checked, not the room the path starts in.
-            If gate.ToRoomID = RoomID = True Then
+            If gate.ToRoomID = RoomID Then
                 Return True
             End If
         Next

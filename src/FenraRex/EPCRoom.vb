@@ -41,8 +41,6 @@ Public Class EPCRoom
     ''' 5 to rots(30).
     ''' </summary>
     Private Sub getRoomrotation()
-        Dim tlen As Double = 0
-        Dim rotcount As Integer = 0
         Dim rots(360) As Double
         For i = 0 To Points.Count - 2
             Dim angle = TORTERIOMath.AngleFromXAxis(Points(i), Points(i + 1))
@@ -227,9 +225,8 @@ Public Class EPCRoom
                 tmodel.PotentialFromStartPnt(arred, ngate.ARX, ngate.ARY, tconfig)
                 Dim tpath = EPCModel.GetPotentialPathFromworstPnt(arred)
                 If tpath IsNot Nothing Then
-                    Dim newpath = tpath
                     If tmodel.Potentialpaths Is Nothing Then tmodel.Potentialpaths = New List(Of EPCPotentialPath)
-                    tmodel.Potentialpaths.Add(New EPCPotentialPath(newpath, Me, gate.ID))
+                    tmodel.Potentialpaths.Add(New EPCPotentialPath(tpath, Me, gate.ID))
                 End If
                 For Each tgate In tgates
                     ' Gates at the same position within tolerance are skipped, so no zero-length
@@ -239,9 +236,8 @@ Public Class EPCRoom
                         Dim endnode = tmodel.GetNearestPotNodeToGate(arred, tgate)
                         tpath = EPCModel.GetPotentialPathFromNode(arred, endnode)
                         If tpath IsNot Nothing Then
-                            Dim newpath = tpath
                             If tmodel.Potentialpaths Is Nothing Then tmodel.Potentialpaths = New List(Of EPCPotentialPath)
-                            tmodel.Potentialpaths.Add(New EPCPotentialPath(newpath, gate.ID, tgate.ID))
+                            tmodel.Potentialpaths.Add(New EPCPotentialPath(tpath, gate.ID, tgate.ID))
                         End If
                     End If
 
