@@ -21,13 +21,9 @@ Public Module TORTERIOMath
     ''' side, which is why PolyOffset also tries -Dist.
     ''' </summary>
     Public Function AngleSymetrale(midPoint As TORTERIOPoint, p1 As TORTERIOPoint, p2 As TORTERIOPoint, Optional Length As Double = 20, Optional Normal As Boolean = False) As TORTERIOPoint
-        Dim retPoint As TORTERIOPoint
-
         Dim AngleFromXAxis1 = AngleFromXAxis(midPoint, p1)
         Dim AngleFromXAxis2 = AngleFromXAxis(midPoint, p2)
         Dim AngleFromXAxisMid = (AngleFromXAxis1 + AngleFromXAxis2) / 2
-
-        Dim t1PntsList As TORTERIOPointList
 
         If Normal Then
             Dim sinus = Math.Sin(AngleFromXAxisMid - AngleFromXAxis2)
@@ -38,11 +34,7 @@ Public Module TORTERIOMath
             End If
         End If
 
-        retPoint = New TORTERIOPoint(0, 0, 0)
-
-        retPoint = Polarpoint(midPoint, AngleFromXAxisMid, Length)
-
-        Return retPoint
+        Return Polarpoint(midPoint, AngleFromXAxisMid, Length)
     End Function
 
 
@@ -134,7 +126,6 @@ Public Module TORTERIOMath
         Dim vp3 As TORTERIOPoint = Nothing
         Dim vp4 As TORTERIOPoint = Nothing
         Dim vp5 As TORTERIOPoint = Nothing
-        Dim cp As TORTERIOPoint = Nothing
         PolyOffset = Nothing
         On Error GoTo L0
 
@@ -166,7 +157,6 @@ Public Module TORTERIOMath
                 ' through vp3 and t2Point that are perpendicular to their bisectors. When
                 ' IntersectionVector finds none, no corner is added for this vertex.
                 If Not (vp2 Is Nothing) AndAlso Not (vp3 Is Nothing) Then
-                    vp4 = Nothing
                     vp4 = IntersectionVector(vp2, vp3, Vertizes(test), t2Point, False, False, True)
                     If Not vp4 Is Nothing Then
                         vp1 = Polarpoint(vp3, AngleFromXAxis(vp2, vp3) + PI / 2, Tolerance)
@@ -241,8 +231,6 @@ Public Module TORTERIOMath
                     End If
                 Next
             Next
-            PolyOffset = New TORTERIOPointList
-
             ' Re-closes the ring.
             PolygonVertizesCorrection(poOffsetPntsList)
 
@@ -857,8 +845,6 @@ L0:     If (Err.Number <> 0) Then
 
 
         Dim tIPointList As TORTERIOPointList = New TORTERIOPointList
-        Dim tIPointList2 As TORTERIOPointList = New TORTERIOPointList
-        Dim ChildIn As TORTERIOPointList = New TORTERIOPointList
 
         Dim j, i As Integer
         Dim InPoint As TORTERIOPoint
@@ -868,14 +854,12 @@ L0:     If (Err.Number <> 0) Then
         Dim InlinePntsList As TORTERIOPointList
         Dim AreaCutList As List(Of TORTERIOPointList)
         Dim ResChangingCounter As Integer
-        Dim Extents As TORTERIOPoint()
         Dim tt1, tt2 As TORTERIOPoint
         Dim cnt2 As Integer
 
         tt1 = tLine(0)
         tt2 = tLine(tLine.Count - 1)
         subline = CmpPoint(tt1, tt2)
-        Extents = GetAreaExtents(tArea)
 
         On Error GoTo L5
 
@@ -918,7 +902,6 @@ L0:     If (Err.Number <> 0) Then
                         If test2 > 0 AndAlso test1 > 0 AndAlso CmpPoint(tArea(test2 - 1), tLine(test1 - 1)) = False Then GoTo L1
                         Continue For
 L1:
-                        InPoint = Nothing
                         InPoint = New TORTERIOPoint(tArea(test2).x, tArea(test2).y, tArea(test2).z, tArea(test2).rotation)
                         ' tempdbl holds the area index and tempstr the line index. test collects
                         ' every area index this line vertex matched, since a closed area repeats
@@ -1009,7 +992,6 @@ L1:
             If tttest = CInt(tIPointList(cun(cnt1, 1, 0, tIPointList.Count - 1)).tempstr) - 1 _
                OrElse tttest = tLine.Count - 2 AndAlso CInt(tIPointList(cun(cnt1, 1, 0, tIPointList.Count - 1)).tempstr) = 0 Then
 
-                InlinePntsList = New TORTERIOPointList
                 InlinePntsList = Nothing
 
                 'The in Line is between in and out point, trying cutting..
@@ -1065,7 +1047,6 @@ L1:
             InlinePntsList = Nothing
             For cnt1 = 0 To tIPointList.Count - tIPointList.Count - CInt(IIf(CmpPoint(tLine(0), tLine(tLine.Count - 1)), 1, 2))
                 If CInt(tIPointList(cnt1).tempstr) = CInt(tIPointList(cun(cnt1, 1, 0, tIPointList.Count - 1)).tempstr) - 1 Then
-                    InlinePntsList = New TORTERIOPointList
                     InlinePntsList = Nothing
 
 
@@ -1207,8 +1188,7 @@ L1:
                             ' same cut forever, so it is kept as it is.
                             If Not cmpArea(cList, tLine) AndAlso Not cmpArea(cList, tArea) Then
 
-                                Dim AreaCutList2 As List(Of TORTERIOPointList) = Nothing
-                                AreaCutList2 = AreaCut(cList, tLine, ChildstoCut, False, doCutting, Depth + 1)
+                                Dim AreaCutList2 As List(Of TORTERIOPointList) = AreaCut(cList, tLine, ChildstoCut, False, doCutting, Depth + 1)
                                 If Not AreaCutList2 Is Nothing Then
                                     If AreaCut Is Nothing Then AreaCut = New List(Of TORTERIOPointList)
                                     For Each cList2 As TORTERIOPointList In AreaCutList2
@@ -1393,7 +1373,6 @@ L1:             InAreaPnts += 1
         Dim AreaVert1 As TORTERIOPointList = New TORTERIOPointList
         Dim AreaVert2 As TORTERIOPointList = New TORTERIOPointList
         Dim tAreaVert1 As TORTERIOPointList = New TORTERIOPointList
-        Dim OutExtEnded As Boolean = False
         ' tempstr is reset here and later set to "X" to mark inserted points. tempdbl = -1 marks
         ' points from a true crossing, which KilldoublePointsONeg keeps in place of an equal
         ' neighbour.
@@ -1424,25 +1403,23 @@ L1:             InAreaPnts += 1
 
                         tlst = New TORTERIOPointList
 
-                        OutExtEnded = False
-
                         For i2 = 0 To AreaVert2.Count - 1
                             Dim tipavp1 = AreaVert2(i2)
                             Dim tipavp2 = AreaVert2((i2 + 1) Mod AreaVert2.Count)
                             tlst.Add(tipavp1.clone())
                             Dim ether As TORTERIOPoint
-                            ether = Nothing : etherX = Nothing
+                            ether = Nothing : EtherX = Nothing
                             Dim NewExtInLine = False
                             ' First case: vertex tavp1 lies within Tolerance on segment
                             ' tipavp1-tipavp2, away from its ends, and is inserted into outline 2.
                             ' The next case is the mirror image.
-                            If NormalDist(tipavp1, tipavp2, tavp1, etherX, True) < Tolerance AndAlso etherX IsNot Nothing _
-                                AndAlso PointOnLine(tipavp1, tipavp2, etherX) AndAlso PointOnLine(tavp1, tavp2, etherX) _
-                                AndAlso CmpPoint(tipavp1, etherX) = False AndAlso CmpPoint(tipavp2, etherX) = False Then
+                            If NormalDist(tipavp1, tipavp2, tavp1, EtherX, True) < Tolerance AndAlso EtherX IsNot Nothing _
+                                AndAlso PointOnLine(tipavp1, tipavp2, EtherX) AndAlso PointOnLine(tavp1, tavp2, EtherX) _
+                                AndAlso CmpPoint(tipavp1, EtherX) = False AndAlso CmpPoint(tipavp2, EtherX) = False Then
                                 ether = tavp1.clone
-                            ElseIf NormalDist(tavp1, tavp2, tipavp1, etherX, True) < Tolerance AndAlso etherX IsNot Nothing _
-                                AndAlso PointOnLine(tavp1, tavp2, etherX) AndAlso PointOnLine(tipavp1, tipavp2, etherX) _
-                                AndAlso CmpPoint(tavp1, etherX) = False AndAlso CmpPoint(tavp2, etherX) = False Then
+                            ElseIf NormalDist(tavp1, tavp2, tipavp1, EtherX, True) < Tolerance AndAlso EtherX IsNot Nothing _
+                                AndAlso PointOnLine(tavp1, tavp2, EtherX) AndAlso PointOnLine(tipavp1, tipavp2, EtherX) _
+                                AndAlso CmpPoint(tavp1, EtherX) = False AndAlso CmpPoint(tavp2, EtherX) = False Then
                                 ether = tipavp1.clone
                             Else
 
@@ -1561,7 +1538,6 @@ L1:             InAreaPnts += 1
                                             tAreaVert1.Insert(tAreaVert1.Count - toInsertIndex, toInsert)
                                             If AddAlignmentPoints < 2 Then AddAlignmentPoints = IIf(CmpPoint(toInsert, tipavp1) OrElse CmpPoint(toInsert, tipavp2), 1, 2)
                                             If AddAlignmentPoints < 2 Then AddAlignmentPoints = IIf(CmpPoint(toInsert, tavp1) OrElse CmpPoint(toInsert, tavp2), 1, 2)
-                                            OutExtEnded = True
 
                                         Else
                                             toInsert = New TORTERIOPoint(tp1.x, tp1.y, tp1.z)
@@ -1570,7 +1546,6 @@ L1:             InAreaPnts += 1
 
                                             tAreaVert1.Add(toInsert)
                                             If AddAlignmentPoints < 2 Then AddAlignmentPoints = IIf(CmpPoint(toInsert, tavp1) OrElse CmpPoint(toInsert, tavp2), 1, 2)
-                                            OutExtEnded = True
                                         End If
                                     Else
                                         If NewExtInLine = True Then
@@ -1644,8 +1619,7 @@ L1:             InAreaPnts += 1
     Private Function GetPointWithinTolerance(tPnt As TORTERIOPoint, tPoly As TORTERIOPointList) As TORTERIOPoint
         GetPointWithinTolerance = Nothing
         For i1 As Integer = 0 To tPoly.Count - 1
-            Dim xppp As TORTERIOPoint = tPoly(i1)
-            If CmpPoint(tPnt, xppp) = True Then
+            If CmpPoint(tPnt, tPoly(i1)) = True Then
                 Return tPoly(i1)
             End If
         Next
@@ -2410,15 +2384,15 @@ L1:
         If Not PossibleCut(Extents1, Extents2) Then
             Return Nothing
         End If
-        Dim CopmleteExt As TORTERIOPoint()
+        Dim CompleteExt As TORTERIOPoint()
 
-        CopmleteExt = GetAreaExtents(ChangingVertizes1)
+        CompleteExt = GetAreaExtents(ChangingVertizes1)
 
 
         ' Ring 1 is rotated to start at a vertex on its own bounding box that is not on ring 2, so
         ' the walk begins on a free part of its outline.
         Dim tGeoCounter As Integer = 0
-        While tGeoCounter < ChangingVertizes1.Count AndAlso (PointOnPolyExtends(ChangingVertizes1(0), CopmleteExt) = False OrElse PointOnArea(ChangingVertizes2, ChangingVertizes1(0)) = True)
+        While tGeoCounter < ChangingVertizes1.Count AndAlso (PointOnPolyExtends(ChangingVertizes1(0), CompleteExt) = False OrElse PointOnArea(ChangingVertizes2, ChangingVertizes1(0)) = True)
 
             For testcount = 0 To ChangingVertizes1.Count - 2
                 ChangingVertizes1(testcount) = ChangingVertizes1(testcount + 1)
@@ -2428,9 +2402,9 @@ L1:
 
         End While
 
-        CopmleteExt = GetAreaExtents(ChangingVertizes2)
+        CompleteExt = GetAreaExtents(ChangingVertizes2)
         tGeoCounter = 0
-        While tGeoCounter <= ChangingVertizes2.Count AndAlso (PointOnPolyExtends(ChangingVertizes2(0), CopmleteExt) = False OrElse PointOnArea(ChangingVertizes1, ChangingVertizes2(0)) = True)
+        While tGeoCounter <= ChangingVertizes2.Count AndAlso (PointOnPolyExtends(ChangingVertizes2(0), CompleteExt) = False OrElse PointOnArea(ChangingVertizes1, ChangingVertizes2(0)) = True)
 
             For testcount = 0 To ChangingVertizes2.Count - 2
                 ChangingVertizes2(testcount) = ChangingVertizes2(testcount + 1)
@@ -2439,7 +2413,7 @@ L1:
             tGeoCounter += 1
         End While
 
-        CopmleteExt = GetAreaExtents(ChangingVertizes2)
+        CompleteExt = GetAreaExtents(ChangingVertizes2)
         Dim tPointList As New TORTERIOPointList
 
         Dim adduj As Boolean = False
@@ -2450,7 +2424,7 @@ L1:
 
             Dim tstpnt As TORTERIOPoint = ChangingVertizes1(testcount)
             If tstpnt.tempdbl <> 0 Then GoTo L2
-            If (CmpBE(CopmleteExt(0).x, CopmleteExt(1).x, tstpnt.x) = True) AndAlso (CmpBE(CopmleteExt(0).y, CopmleteExt(1).y, tstpnt.y) = True) Then
+            If (CmpBE(CompleteExt(0).x, CompleteExt(1).x, tstpnt.x) = True) AndAlso (CmpBE(CompleteExt(0).y, CompleteExt(1).y, tstpnt.y) = True) Then
 
                 StartCnt2 = ChangingVertizes2.Count - 2
                 For testcount3 = 0 To StartCnt2
@@ -2547,13 +2521,8 @@ L2:
                 If con5 >= ChangingVertizes1.Count - 1 Then
                     Dim ap1 = ChangingVertizes1
 
-                    ChangingVertizes1 = Nothing
                     ChangingVertizes1 = ChangingVertizes2
-
-                    ChangingVertizes2 = Nothing
                     ChangingVertizes2 = ap1
-
-                    ap1 = Nothing
 
                 End If
 
@@ -2883,7 +2852,7 @@ L10:
                 For Each oPoly In cur1
                     ' The K prefix and ; suffix keep IDs from matching partly, so "K1;" is not
                     ' found in "K11;".
-                    If res.TempStr.Contains("K" & oPoly.ID & ";") = False Then
+                    If res.TempStr.Contains(Key & oPoly.ID & ";") = False Then
                         new2.Add(oPoly)
                     End If
                 Next
@@ -2926,18 +2895,15 @@ L10:
             Else
                 i += 1
                 CommitedPoly.TempStr = Ext1
-                Dim ConnectedAreaList As List(Of TORTERIOPointList) = New List(Of TORTERIOPointList)
-                ConnectedAreaList = AreaConnect2(newb.Points, CommitedPoly.Points)
+                Dim ConnectedAreaList As List(Of TORTERIOPointList) = AreaConnect2(newb.Points, CommitedPoly.Points)
                 ConnectedAreaList = SortPolysbyArea(ConnectedAreaList)
-                Dim ctemp As TORTERIOPointList
                 Dim PrivatePoly = newb.Points.clonepar
                 PrivatePoly.Reverse()
                 ' The merge follows vertex order, so it is also tried with the other polygon's
                 ' points reversed; the larger result wins.
                 Dim tallPnts = CommitedPoly.Points.clonepar
                 tallPnts.Reverse()
-                ctemp = tallPnts
-                Dim ConnectedAreaList2 As List(Of TORTERIOPointList) = AreaConnect2(newb.Points, ctemp)
+                Dim ConnectedAreaList2 As List(Of TORTERIOPointList) = AreaConnect2(newb.Points, tallPnts)
                 ConnectedAreaList2 = SortPolysbyArea(ConnectedAreaList2)
 
                 If (Not ConnectedAreaList Is Nothing AndAlso ConnectedAreaList.Count > 0) OrElse Not (ConnectedAreaList2 Is Nothing) AndAlso ConnectedAreaList2.Count > 0 Then
@@ -2972,7 +2938,7 @@ L10:
             ResultPoly.TempStr = ""
             For Each poly In GeomObjects
                 If IsInOnArea(ResultPoly.Points, poly.Points) = True Then
-                    ResultPoly.TempStr &= "K" & poly.ID & ";"
+                    ResultPoly.TempStr &= Key & poly.ID & ";"
                 End If
 
             Next
@@ -3053,14 +3019,13 @@ L10:
 
         For i As Integer = 0 To InnerArea.Count - 2
             Dim tPnt = GetMidPoint(InnerArea(i), InnerArea(i + 1))
-            Dim t1Pnt = tPnt
 
             If Not OnCondAchieved Then
-                If PointInArea(InnerArea(i), OuterArea) AndAlso PointOnArea(OuterArea, InnerArea(i)) = False OrElse PointInArea(t1Pnt, OuterArea) AndAlso PointOnArea(OuterArea, t1Pnt) = False Then
+                If PointInArea(InnerArea(i), OuterArea) AndAlso PointOnArea(OuterArea, InnerArea(i)) = False OrElse PointInArea(tPnt, OuterArea) AndAlso PointOnArea(OuterArea, tPnt) = False Then
                     OnCondAchieved = True
                 End If
             End If
-            If ((PointInOnArea(InnerArea(i), OuterArea) = 0) OrElse PointInOnArea(t1Pnt, OuterArea) = 0) Then
+            If ((PointInOnArea(InnerArea(i), OuterArea) = 0) OrElse PointInOnArea(tPnt, OuterArea) = 0) Then
                 IsInAndOnArea = False
                 Exit For
             End If
@@ -3200,8 +3165,6 @@ L10:
         Dim BoundingPoints As TORTERIOPointList = New TORTERIOPointList
         Dim extents1 As TORTERIOPoint() = GetAreaExtents(tPoly.Points)
 
-        BoundingPoints = New TORTERIOPointList
-
         BoundingPoints.Add(extents1(0).clone)
         BoundingPoints.Add(New TORTERIOPoint(extents1(1).x, extents1(0).y, 0))
 
@@ -3304,7 +3267,6 @@ L10:
         Dim maxwidth As Double = 0
         Dim tbwidth As Double
 
-        Dim minwidth As Double = Double.MaxValue
         Dim tWidthPnt As TORTERIOPoint
         Dim testwidthlist As New TORTERIOPointList
         For Each linetoTestAarea As TORTERIOPointList In AllLines
@@ -3471,7 +3433,6 @@ L10:
         Dim twidth As Double
         For i1 As Integer = 0 To tVerts.Count - 2
             tdist = GetDist2d(tPnt, tVerts(i1))
-            tHpoint = New TORTERIOPoint(0, 0, 0)
             width2 = NormalDist(tVerts(i1), tVerts(i1 + 1), tPnt, tHpoint)
             If Not tHpoint Is Nothing Then
                 If PointOnLine(tVerts(i1), tVerts(i1 + 1), tHpoint) = True Then
@@ -3661,7 +3622,7 @@ L10:
     ''' Count - 1 becomes 0. MarkEl sets tempstr "X" on each collected vertex. Returns Nothing when
     ''' no vertex is collected or on error.
     ''' </summary>
-    Public Function VertizesBetween(ByRef Vertzizes As TORTERIOPointList, StartPoint As Integer, EndPoint As Integer, Dir As Integer, Optional MarkEl As Boolean = False, Optional closed As Boolean = True, Optional WithIntPnts As Boolean = False) As TORTERIOPointList
+    Public Function VertizesBetween(ByRef Vertizes As TORTERIOPointList, StartPoint As Integer, EndPoint As Integer, Dir As Integer, Optional MarkEl As Boolean = False, Optional closed As Boolean = True, Optional WithIntPnts As Boolean = False) As TORTERIOPointList
         VertizesBetween = Nothing
         On Error GoTo L0
         Dim PlusArr As Integer
@@ -3670,7 +3631,7 @@ L10:
         WithIntPnts2 = 0
         If WithIntPnts = True Then WithIntPnts2 = 1
 
-        If StartPoint = Vertzizes.Count - 1 Then
+        If StartPoint = Vertizes.Count - 1 Then
             StartPoint = 0
 
         End If
@@ -3682,26 +3643,26 @@ L10:
             ' Example: Count 6 (five distinct vertices), walking forward from 3 to 1. EndPoint
             ' becomes 6 and the loop yields indexes 4 and 0.
             If EndPoint < StartPoint Then
-                EndPoint += Vertzizes.Count - 1
+                EndPoint += Vertizes.Count - 1
             End If
 
-            For PlusArr = 1 - WithIntPnts2 To EndPoint - StartPoint - 1 + CInt(IIf(closed, WithIntPnts2, WithIntPnts2))
-                cnt2 = (StartPoint + PlusArr) Mod (Vertzizes.Count - CInt(IIf(closed, 1, 0)))
+            For PlusArr = 1 - WithIntPnts2 To EndPoint - StartPoint - 1 + WithIntPnts2
+                cnt2 = (StartPoint + PlusArr) Mod (Vertizes.Count - CInt(IIf(closed, 1, 0)))
 
                 If VertizesBetween Is Nothing Then VertizesBetween = New TORTERIOPointList
 
-                VertizesBetween.Add(Vertzizes(cnt2))
+                VertizesBetween.Add(Vertizes(cnt2))
                 ' Only the forward walk records the index in tempdbl.
                 VertizesBetween.Item(VertizesBetween.Count - 1).tempdbl = cnt2
-                If MarkEl = True Then Vertzizes(cnt2).tempstr = "X"
+                If MarkEl = True Then Vertizes(cnt2).tempstr = "X"
             Next
 
         Else
             If EndPoint > StartPoint Then
-                StartPoint += Vertzizes.Count - 1
+                StartPoint += Vertizes.Count - 1
             End If
             If closed AndAlso EndPoint = StartPoint Then
-                StartPoint += Vertzizes.Count - 1
+                StartPoint += Vertizes.Count - 1
             End If
             If StartPoint - EndPoint > 0 Then
 
@@ -3709,13 +3670,13 @@ L10:
                 ' The backward walk returns Nothing when EndPoint equals Dir.
                 If Not EndPoint = Dir Then
 
-                    For PlusArr = 1 - WithIntPnts2 To StartPoint - EndPoint - 1 + CInt(IIf(closed, WithIntPnts2, WithIntPnts2))
-                        cnt2 = (StartPoint - PlusArr) Mod (Vertzizes.Count - 1)
+                    For PlusArr = 1 - WithIntPnts2 To StartPoint - EndPoint - 1 + WithIntPnts2
+                        cnt2 = (StartPoint - PlusArr) Mod (Vertizes.Count - 1)
 
                         If VertizesBetween Is Nothing Then VertizesBetween = New TORTERIOPointList
 
-                        VertizesBetween.Add(Vertzizes(cnt2))
-                        If MarkEl = True Then Vertzizes(cnt2).tempstr = "X"
+                        VertizesBetween.Add(Vertizes(cnt2))
+                        If MarkEl = True Then Vertizes(cnt2).tempstr = "X"
                     Next
                 End If
             End If
