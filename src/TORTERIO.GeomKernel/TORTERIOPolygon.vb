@@ -117,7 +117,6 @@ Public Class TORTERIOPolygon
         ' uses it.
         TORTERIOMath.Tolerance = tolerance
 
-        Dim tarr As New ArrayList
         Dim pnt As TORTERIOPoint
         Dim rotation As Double
         Dim CandList As New List(Of TORTERIOPoint)
@@ -218,7 +217,6 @@ Public Class TORTERIOPolygon
         MaxBew = 0
         BestCand = Nothing
         Dim tCandList As New List(Of TORTERIOPoint)
-        tarr.Clear()
 
         For Each CandPnt As TORTERIOPoint In CandList
 
