@@ -17,7 +17,7 @@ Imports Xunit
 ''' One test per command, each run through one cMain on a drawing of the example host, as the
 ''' host runs it.
 ''' </summary>
-Public Class JobTests
+Public Class CommandTests
     Private ReadOnly tconfig As New cConfig
     Private ReadOnly plugin As New cMain
     Private doc As Document
