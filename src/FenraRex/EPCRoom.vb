@@ -1,9 +1,7 @@
-Imports TORTERIO.TORTERIOAcadConn.dwg
 Imports Autodesk.AutoCAD.DatabaseServices
 Imports Autodesk.AutoCAD.Geometry
 Imports TORTERIO.GeomKernel
 Imports System.Runtime.InteropServices
-Imports TORTERIO.Messages
 Public Class EPCRoom
 
     Public Points As TORTERIOPointList
